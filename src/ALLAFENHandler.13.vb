@@ -281,21 +281,6 @@ Partial Public Class ALLAFENHandler
         Return _cachedIndex
     End Function
 
-    ''' <summary>
-    ''' These fields together identify one test within dt_test; GetTestID compares all of them.
-    ''' </summary>
-    Private Structure WqxTestAlternateKey
-        Public sample_id As Integer
-        Public analytic_method As String
-        Public analysis_date As DateTime
-        Public fraction As String
-        Public column_number As String
-        Public test_type As String
-        Public biological_intent As String
-        Public taxon As String
-        Public Unidentified_Species As String
-    End Structure
-
     Private Function GetCurrentKey(eddRow As DataRow, targetRow As DataRow, FindColumnNumber As Boolean) As WqxTestAlternateKey
         Dim currentkey As New WqxTestAlternateKey
         currentkey.sample_id = GetSampleID(eddRow, targetRow)

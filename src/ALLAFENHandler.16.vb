@@ -5,6 +5,7 @@ Partial Public Class ALLAFENHandler
     Inherits EddCustomHandler
 
     ''' <summary>
+    ''' These fields together identify one test within dt_test; GetTestID compares all of them.
     ''' A value type, so copies compare field by field through ValueType.Equals. ToString lists all
     ''' nine fields.
     ''' </summary>

@@ -2,7 +2,6 @@ Option Explicit On
 Option Strict On
 Imports System.Data.OleDb
 Imports System.Text.RegularExpressions
-Imports EarthSoft.Common
 Imports EarthSoft.Common.Resources
 Imports EarthSoft.Data
 Imports EarthSoft.EDP

@@ -168,6 +168,7 @@ Partial Public Class ALLAFENHandler
         AddHandler efd.Tables("Metrics").ColumnChanged, AddressOf CheckActMetric
         AddHandler Result.ColumnChanged, AddressOf CheckResult
         AddHandler Files.ColumnChanged, AddressOf CheckFiles
+        AddHandler Organization.RowChanged, Sub(sender, e) ERR57(e)
 
         'Handle Result Load
         AddHandler Result.AfterDataLoad, AddressOf AfterDataLoad
