@@ -230,7 +230,7 @@ Partial Public Class ALLAFENHandler
                 End If
             Next
             If activityRow IsNot Nothing Then
-                Dim activityTypeRows() As DataRow = dtActivityType.Select(String.Format("activity_code='{0}'", activityRows(0)("Activity_Type").ToString.Replace("'", "''")))
+                Dim activityTypeRows() As DataRow = dtActivityType.Select(String.Format("activity_code='{0}'", activityRow("Activity_Type").ToString.Replace("'", "''")))
                 If activityTypeRows.Length > 0 Then
                     ' The flag is compared in upper case, so y and Y both require a method.
                     If activityTypeRows(0)("analytical_method_required").ToString.ToUpper = "Y" Then
