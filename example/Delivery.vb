@@ -17,6 +17,15 @@ Public Class Delivery
         Handler.AddDataHandlers(Efd)
     End Sub
 
+    ''' <summary>The package with the stand-in database FILE open on it (made from database/schema.sql
+    ''' when missing), its first facility selected.</summary>
+    Public Shared Function PackageWithDatabase(ByVal file As String) As Package
+        Dim baseDir = AppDomain.CurrentDomain.BaseDirectory
+        Dim withDb = Package.FromFolder(Path.Combine(baseDir, "package"))
+        withDb.Connection = EarthSoft.Common.Data.Connection.Open(file, Path.Combine(baseDir, "database", "schema.sql"))
+        Return withDb
+    End Function
+
     ''' <summary>Opens each file (a text file loads into the table named before its first dot),
     ''' then checks every cell.</summary>
     Public Shared Function Open(ByVal files As IEnumerable(Of String), Optional ByVal package As Package = Nothing) As Delivery

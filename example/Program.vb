@@ -8,9 +8,11 @@ Module Program
             Return 2
         End If
         Dim files = args.Skip(1).TakeWhile(Function(a) Not a.StartsWith("--")).ToList()
+        Dim options = ParseOptions(args)
+        Dim package = If(options.ContainsKey("db"), Delivery.PackageWithDatabase(options("db")), Nothing)
         Select Case args(0)
             Case "check"
-                For Each line In Delivery.Open(files).Errors()
+                For Each line In Delivery.Open(files, package).Errors()
                     Console.WriteLine(line)
                 Next
             Case Else
@@ -18,5 +20,14 @@ Module Program
                 Return 2
         End Select
         Return 0
+    End Function
+
+    ''' <summary>The "--name value" pairs after the files, by name (without the dashes).</summary>
+    Function ParseOptions(ByVal args As String()) As Dictionary(Of String, String)
+        Dim options As New Dictionary(Of String, String)
+        For i = 1 To args.Length - 2
+            If args(i).StartsWith("--") Then options(args(i).Substring(2)) = args(i + 1)
+        Next
+        Return options
     End Function
 End Module
