@@ -16,23 +16,23 @@ Partial Public Class ALLAFENHandler
         Dim r As DataRow = e.Row
 
         If Not r.IsNull("Place_Type") AndAlso Not r.IsNull("Place_Code") AndAlso Not r.IsNull("Org_Code") Then
-            ' Single quotes are doubled because the values are put inside DataTable.Select filter
+            ' Single quotes are doubled where the values are put inside DataTable.Select filter
             ' literals, where a lone quote would end the string. For example, O'Neil becomes
-            ' O''Neil.
-            Dim code As String = r.Item("Place_Code").ToString().Replace("'", "''")
+            ' O''Neil. The database parameters and the cache take the code as it is.
+            Dim code As String = r.Item("Place_Code").ToString()
             Dim orgCode As String = r.Item("Org_Code").ToString().Replace("'", "''")
             Dim resultRows() As DataRow = Nothing
             Select Case r.Item("Place_Type").ToString
                 Case "Organization_ID"
                     ' Organizations are matched on the code alone; the other three types must also
                     ' match Org_Code.
-                    resultRows = Organization.Select(String.Format("Organization_ID='{0}'", code))
+                    resultRows = Organization.Select(String.Format("Organization_ID='{0}'", code.Replace("'", "''")))
                 Case "Project_ID"
-                    resultRows = Projects.Select(String.Format("Project_ID='{0}' and Org_Code='{1}'", code, orgCode))
+                    resultRows = Projects.Select(String.Format("Project_ID='{0}' and Org_Code='{1}'", code.Replace("'", "''"), orgCode))
                 Case "Location_ID"
-                    resultRows = Locations.Select(String.Format("Location_ID='{0}' and Org_Code='{1}'", code, orgCode))
+                    resultRows = Locations.Select(String.Format("Location_ID='{0}' and Org_Code='{1}'", code.Replace("'", "''"), orgCode))
                 Case "Activity_ID"
-                    resultRows = Activities.Select(String.Format("Activity_ID='{0}' and Org_Code='{1}'", code, orgCode))
+                    resultRows = Activities.Select(String.Format("Activity_ID='{0}' and Org_Code='{1}'", code.Replace("'", "''"), orgCode))
             End Select
             ' When rows in the file match, ERR65 depends only on those rows and the database is
             ' not queried. The flag is set as soon as one matching row is not a comment row.

@@ -46,6 +46,15 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
+    Public Sub FilePlaceCodeWithAQuoteIsAskedAsWritten()
+        Dim package = WithDatabase()
+        package.Connection.CreateCommand("insert into dt_sample (facility_id, sys_sample_code) values (1, 'O''Neil')").ExecuteNonQuery()
+        Dim d = New TestDelivery().
+            Add("Files", "Org_Code=ORG1", "File_Name_or_Resource_ID=a.pdf", "Place_Type=Activity_ID", "Place_Code=O'Neil").Open(package)
+        Assert.DoesNotContain(CInt(EddErrors.ERR65), TestDelivery.Codes(d, "Files", 0, "Place_Code"))
+    End Sub
+
+    <Fact>
     Public Sub FacilityOfTheRowComesFromOrgCodeOrTheSelectedFacility()
         Dim package = WithDatabase()
         package.Connection.SelectedFacility.Id = 2
