@@ -1,9 +1,50 @@
-' Stand-in for the host's Access loader.
+' Stand-in for the host's Access loader: hands on to mdbtools (mdb-tables, mdb-export).
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Text
+
 Namespace EarthSoft.EDP.IO
 
     Public NotInheritable Class MdbFile
+        ''' <summary>Loads each Access table named after a table of the format into that table: its
+        ''' CSV export split as the text loader splits fields, each Access column into the format
+        ''' column of the same name, the Access row number in "line".</summary>
         Public Shared Function LoadDatabase(ByVal path As String, ByVal efd As EddFormatDefinition) As Boolean
-            Throw New NotImplementedException()
+            For Each name In Run("mdb-tables", "-1 " & Quote(path)).Split({ControlChars.Lf, ControlChars.Cr}, StringSplitOptions.RemoveEmptyEntries)
+                If Not efd.Tables.Contains(name) Then Continue For
+                Dim table = efd.GetTable(name)
+                Dim csv = Run("mdb-export", "-D %Y-%m-%d -T ""%Y-%m-%d %H:%M:%S"" " & Quote(path) & " " & Quote(name))
+                Dim lines = csv.Replace(vbCrLf, vbLf).Split(ChrW(10))
+                Dim columns = TextFile.SplitFields(lines(0), ","c, """"c).Select(Function(c) If(c <> "line" AndAlso table.Columns.Contains(c), table.Columns(c), Nothing)).ToList()
+                For i = 1 To lines.Length - 1
+                    If lines(i).Trim().Length = 0 Then Continue For
+                    Dim fields = TextFile.SplitFields(lines(i), ","c, """"c)
+                    Dim row = table.NewRow()
+                    For c = 0 To Math.Min(fields.Count, columns.Count) - 1
+                        If columns(c) IsNot Nothing AndAlso fields(c).Length > 0 Then row(columns(c)) = fields(c)
+                    Next
+                    row("line") = i.ToString()
+                    table.Rows.Add(row)
+                Next
+                Loader.Finish(table)
+            Next
+            Return True
+        End Function
+
+        ''' <summary>Runs an mdbtools command and returns what it wrote.</summary>
+        Private Shared Function Run(ByVal command As String, ByVal arguments As String) As String
+            Dim info As New ProcessStartInfo(command, arguments) With {
+                .UseShellExecute = False, .RedirectStandardOutput = True, .StandardOutputEncoding = Encoding.UTF8}
+            Using p = Process.Start(info)
+                Dim output = p.StandardOutput.ReadToEnd()
+                p.WaitForExit()
+                If p.ExitCode <> 0 Then Throw New IOException(command & " " & arguments & " failed with exit code " & p.ExitCode)
+                Return output
+            End Using
+        End Function
+
+        Private Shared Function Quote(ByVal argument As String) As String
+            Return """" & argument.Replace("""", "\""") & """"
         End Function
     End Class
 
