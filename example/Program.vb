@@ -10,8 +10,17 @@ Module Program
         Dim files = args.Skip(1).TakeWhile(Function(a) Not a.StartsWith("--")).ToList()
         Select Case args(0)
             Case "check"
-                For Each line In Delivery.Open(files).Errors()
+                Dim d = Delivery.Open(files)
+                For Each line In d.Errors()
                     Console.WriteLine(line)
+                Next
+                ' The attachments a zip delivery gave the Files rows: the handler's reference to the
+                ' unzipped file, or the bytes of an entry a row names.
+                For Each row As DataRow In d.Efd.Tables("Files").Rows
+                    If row.IsNull("File_Content") Then Continue For
+                    Dim text = System.Text.Encoding.Unicode.GetString(Convert.FromBase64String(row("File_Content").ToString()))
+                    Dim content = If(text.StartsWith("edp.file::"), text.Substring(10), Convert.FromBase64String(row("File_Content").ToString()).Length & " bytes")
+                    Console.WriteLine(String.Join(vbTab, "attachment", row("line").ToString(), row("File_Name_or_Resource_ID").ToString(), row("File_Type").ToString(), row("File_Date").ToString(), content))
                 Next
             Case Else
                 Console.Error.WriteLine("unknown command: " & args(0))
