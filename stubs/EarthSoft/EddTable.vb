@@ -19,6 +19,8 @@ Namespace EarthSoft.EDP
         Public Property FileContentColumn As String = String.Empty
         Public Property FileDateColumn As String = String.Empty
         Public Property FileTypeColumn As String = String.Empty
+        ''' <summary>Where the table's rows sit in a WQX XML file, e.g. Document/Payload/WQX/Organization.</summary>
+        Public Property XmlSectionPath As String = String.Empty
 
         Public Sub New()
         End Sub
@@ -38,6 +40,7 @@ Namespace EarthSoft.EDP
             table.FileContentColumn = EddFormatDefinition.Prop(element, "FileContentColumn", String.Empty)
             table.FileDateColumn = EddFormatDefinition.Prop(element, "FileDateColumn", String.Empty)
             table.FileTypeColumn = EddFormatDefinition.Prop(element, "FileTypeColumn", String.Empty)
+            table.XmlSectionPath = EddFormatDefinition.Prop(element, "XmlSection", String.Empty)
             For Each columnElement In EddFormatDefinition.Particles(element)
                 table.Columns.Add(EddColumn.FromSchema(columnElement, package))
             Next
