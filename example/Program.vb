@@ -13,6 +13,8 @@ Module Program
                 For Each line In Delivery.Open(files).Errors()
                     Console.WriteLine(line)
                 Next
+            Case "save"
+                EarthSoft.EDP.IO.XmlFile.SaveFile(files.Last(), Delivery.Open(files.Take(files.Count - 1)).Efd)
             Case Else
                 Console.Error.WriteLine("unknown command: " & args(0))
                 Return 2
