@@ -24,6 +24,8 @@ Module Program
                     Dim content = If(text.StartsWith("edp.file::"), text.Substring(10), Convert.FromBase64String(row("File_Content").ToString()).Length & " bytes")
                     Console.WriteLine(String.Join(vbTab, "attachment", row("line").ToString(), row("File_Name_or_Resource_ID").ToString(), row("File_Type").ToString(), row("File_Date").ToString(), content))
                 Next
+            Case "save"
+                EarthSoft.EDP.IO.XmlFile.SaveFile(files.Last(), Delivery.Open(files.Take(files.Count - 1), package).Efd)
             Case Else
                 Console.Error.WriteLine("unknown command: " & args(0))
                 Return 2
