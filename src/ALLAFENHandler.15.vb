@@ -16,9 +16,15 @@ Partial Public Class ALLAFENHandler
     Public Overrides Sub CustomColumnLoading(ByVal filename As String, ByVal column As EarthSoft.EDP.EddColumn, ByRef parentNode As System.Xml.XmlNode, ByVal eddRow As System.Data.DataRow, ByVal xNsp As System.Xml.XmlNamespaceManager)
         If column.ColumnName = "Place_Type" AndAlso column.Table.TableName = "Files" Then
             ' Builds the place type from the grandparent element's name, so an attachment under an
-            ' Organization element gives "OrganizationIdentifier", one of the values
-            ' CustomRowSaving switches on.
-            eddRow(column.ColumnName) = CStr(parentNode.ParentNode.LocalName & "Identifier")
+            ' Organization element gives "OrganizationIdentifier", and one under Projects, Locations
+            ' or Activities gives Project_ID, Location_ID or Activity_ID: the values CustomRowSaving
+            ' switches on.
+            Select Case parentNode.ParentNode.LocalName
+                Case "Projects" : eddRow(column.ColumnName) = "Project_ID"
+                Case "Locations" : eddRow(column.ColumnName) = "Location_ID"
+                Case "Activities" : eddRow(column.ColumnName) = "Activity_ID"
+                Case Else : eddRow(column.ColumnName) = CStr(parentNode.ParentNode.LocalName & "Identifier")
+            End Select
         ElseIf column.ColumnName = "Frequency_Class_Descriptor_1" AndAlso column.Table.TableName = "Results" Then
             LoadFrequencyDescriptor(parentNode, eddRow, xNsp)
         ElseIf column.ColumnName = "Functional_Feeding_Group_1" AndAlso column.Table.TableName = "Results" Then

@@ -98,7 +98,7 @@ Public Class XmlTests
         Dim columns = d.Efd.Tables("Results").Columns.Cast(Of DataColumn)().Where(Function(c) c.ColumnName <> "line").Select(Function(c) c.ColumnName).ToArray()
         Assert.Equal(Values(TestDelivery.DataRows(d, "Results")(0), columns), Values(TestDelivery.DataRows(again, "Results")(0), columns))
         Assert.Equal({"A1", "L1", "P1", "Q"}, TestDelivery.DataRows(again, "Files").Select(Function(r) r("Place_Code").ToString()).OrderBy(Function(c) c).ToArray())
-        Assert.Equal("OrganizationIdentifier", TestDelivery.DataRows(again, "Files").Single(Function(r) r("Place_Code").ToString() = "Q")("Place_Type"))
+        Assert.Equal({"Activity_ID", "Location_ID", "Project_ID", "OrganizationIdentifier"}, TestDelivery.DataRows(again, "Files").OrderBy(Function(r) r("Place_Code").ToString()).Select(Function(r) r("Place_Type").ToString()).ToArray())
     End Sub
 
     <Fact>
