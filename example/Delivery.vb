@@ -29,6 +29,12 @@ Public Class Delivery
         Return delivery
     End Function
 
+    ''' <summary>Runs the commit by the format's mapping (Format/ALLAFEN-map.xml); returns the target
+    ''' tables it filled, in mapping order.</summary>
+    Public Function Commit() As List(Of DataTable)
+        Return EarthSoft.EDP.Commit.Run(Efd, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Format", "ALLAFEN-map.xml"))
+    End Function
+
     ''' <summary>Every error: table, line, column ("(row)" for a row error), code and message.</summary>
     Public Function Errors() As List(Of String)
         Dim list As New List(Of String)

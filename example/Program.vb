@@ -4,7 +4,7 @@
 Module Program
     Function Main(ByVal args As String()) As Integer
         If args.Length < 2 Then
-            Console.Error.WriteLine("usage: Example.exe check FILE... [--db FILE]")
+            Console.Error.WriteLine("usage: Example.exe check|commit FILE... [--db FILE]")
             Return 2
         End If
         Dim files = args.Skip(1).TakeWhile(Function(a) Not a.StartsWith("--")).ToList()
@@ -12,6 +12,13 @@ Module Program
             Case "check"
                 For Each line In Delivery.Open(files).Errors()
                     Console.WriteLine(line)
+                Next
+            Case "commit"
+                For Each table In Delivery.Open(files).Commit()
+                    Console.WriteLine("{0} ({1} rows)", table.TableName, table.Rows.Count)
+                    For Each row As DataRow In table.Rows
+                        Console.WriteLine(vbTab & String.Join(vbTab, table.Columns.Cast(Of DataColumn)().Where(Function(c) Not row.IsNull(c)).Select(Function(c) c.ColumnName & "=" & row(c).ToString())))
+                    Next
                 Next
             Case Else
                 Console.Error.WriteLine("unknown command: " & args(0))

@@ -467,7 +467,7 @@ Partial Public Class ALLAFENHandler
   ''' condition gives N.
   ''' </summary>
   Public Function MapDetectFlag(ByVal eddRow As DataRow)
-    Dim s = eddRow.Item("Result_Detection_Condition").ToLower
+    Dim s = eddRow.Item("Result_Detection_Condition").ToString.ToLower
     If s = "detected and quantified" Then
       Return "Y"
     End If
