@@ -4,7 +4,7 @@
 Module Program
     Function Main(ByVal args As String()) As Integer
         If args.Length < 2 Then
-            Console.Error.WriteLine("usage: Example.exe check FILE... [--db FILE]")
+            Console.Error.WriteLine("usage: Example.exe check|commit FILE... [--db FILE] | save FILE... OUT.xml")
             Console.Error.WriteLine("       Example.exe edit FILE... TABLE LINE COLUMN VALUE | counties FILE... LINE | attach FILE... TABLE LINE")
             Return 2
         End If
@@ -56,6 +56,13 @@ Module Program
                 For Each field In fields
                     Dim text = row(field).ToString()
                     Console.WriteLine(field & vbTab & If(text.Length > 60, text.Substring(0, 60) & "... (" & text.Length & " chars)", text))
+                Next
+            Case "commit"
+                For Each table In Delivery.Open(files, package).Commit()
+                    Console.WriteLine("{0} ({1} rows)", table.TableName, table.Rows.Count)
+                    For Each row As DataRow In table.Rows
+                        Console.WriteLine(vbTab & String.Join(vbTab, table.Columns.Cast(Of DataColumn)().Where(Function(c) Not row.IsNull(c)).Select(Function(c) c.ColumnName & "=" & row(c).ToString())))
+                    Next
                 Next
             Case Else
                 Console.Error.WriteLine("unknown command: " & args(0))
