@@ -62,17 +62,22 @@ Namespace EarthSoft.EDP
             Next
         End Sub
 
-        ''' <summary>
-        ''' Checks one cell: a value missing from the column's lookup is marked NotInLookup, then the
-        ''' table's ColumnChanged runs the handler's checks for the cell.
-        ''' </summary>
+        ''' <summary>Checks one cell: raises the table's ColumnChanged for it.</summary>
         Public Sub CheckCell(ByVal row As DataRow, ByVal column As DataColumn)
-            Dim eddColumn = TryCast(column, EddColumn)
-            If eddColumn IsNot Nothing AndAlso eddColumn.Lookup IsNot Nothing Then
-                Dim missing = Not row.IsNull(column) AndAlso eddColumn.Lookup.Find(row(column)) < 0
-                EddError.Mark(row, column, EddErrors.NotInLookup, missing)
-            End If
             OnColumnChanged(New DataColumnChangeEventArgs(row, column, row(column)))
+        End Sub
+
+        ''' <summary>
+        ''' Every change of a cell, an edit or a check: a value missing from the column's lookup is
+        ''' marked NotInLookup first, then the handler's checks for the cell run.
+        ''' </summary>
+        Protected Overrides Sub OnColumnChanged(ByVal e As DataColumnChangeEventArgs)
+            Dim eddColumn = TryCast(e.Column, EddColumn)
+            If eddColumn IsNot Nothing AndAlso eddColumn.Lookup IsNot Nothing Then
+                Dim missing = Not e.Row.IsNull(e.Column) AndAlso eddColumn.Lookup.Find(e.Row(e.Column)) < 0
+                EddError.Mark(e.Row, e.Column, EddErrors.NotInLookup, missing)
+            End If
+            MyBase.OnColumnChanged(e)
         End Sub
 
         Public Sub InitializeLoad()

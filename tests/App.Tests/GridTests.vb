@@ -52,6 +52,18 @@ Public Class GridTests
     End Sub
 
     <Fact>
+    Public Sub EditOfAZoneMarksItsLookupBeforeTheHandlersChecks()
+        Dim d = New TestDelivery().Add("Activities", "Activity_ID=A1", "Activity_Start_Time=09:00:00", "Activity_Start_Time_Zone=EST",
+                                       "Activity_End_Time=10:00:00", "Activity_End_Time_Zone=EDT").Open()
+        Dim row = TestDelivery.DataRows(d, "Activities")(0)
+        Dim grid As New EddGrid(d.Efd)
+        grid.Update(grid.Cell(row, "Activity_End_Time_Zone"), "XYZ")
+        Assert.Equal({69}, Codes(row, "Activity_End_Time_Zone"))
+        grid.Update(grid.Cell(row, "Activity_End_Time_Zone"), "PST")
+        Assert.Equal({120}, Codes(row, "Activity_End_Time_Zone"))
+    End Sub
+
+    <Fact>
     Public Sub CountyListFollowsTheState()
         Dim d = New TestDelivery().Add("Locations", "Org_Code=ORG1", "Park_Code=PARK", "Location_ID=PARK_L1").Open()
         Dim row = TestDelivery.DataRows(d, "Locations")(0)
