@@ -20,7 +20,7 @@ Namespace EarthSoft.EDP
                 If Not targets.Contains(target) Then targets.Add(target)
                 Dim condition = map.GetAttribute("condition")
                 For Each eddRow As DataRow In efd.Tables(map.GetAttribute("source")).Rows
-                    If eddRow.RowState = DataRowState.Deleted OrElse IsComment(efd, eddRow) Then Continue For
+                    If eddRow.RowState = DataRowState.Deleted OrElse efd.IsComment(eddRow) Then Continue For
                     Dim targetRow = target.NewRow()
                     If condition.Length > 0 AndAlso Not CBool(CallFunction(handler, condition, eddRow, targetRow)) Then Continue For
                     For Each column As XmlElement In map.SelectNodes("column")
@@ -54,10 +54,6 @@ Namespace EarthSoft.EDP
             Catch ex As ConstraintException
             End Try
         End Sub
-
-        Private Shared Function IsComment(ByVal efd As EddFormatDefinition, ByVal row As DataRow) As Boolean
-            Return efd.CommentIndicator.Any(Function(prefix) row(0).ToString().StartsWith(prefix))
-        End Function
 
         ''' <summary>Calls the handler's public function of that name with (eddRow) or (eddRow,
         ''' targetRow) by its parameter count; of two such overloads, the one taking targetRow.</summary>

@@ -74,6 +74,11 @@ Namespace EarthSoft.EDP
             Return fallback
         End Function
 
+        ''' <summary>A row whose first column starts with a comment indicator.</summary>
+        Friend Function IsComment(ByVal row As DataRow) As Boolean
+            Return CommentIndicator.Any(Function(prefix) row(0).ToString().StartsWith(prefix))
+        End Function
+
         Public Function GetTable(ByVal name As String) As EddTable
             Return CType(Tables(name), EddTable)
         End Function

@@ -106,7 +106,7 @@ Namespace EarthSoft.EDP.IO
             If table.PrimaryKey.Length > 0 Then
                 Dim seen As New HashSet(Of String)
                 For Each row As DataRow In table.Rows
-                    If efd IsNot Nothing AndAlso efd.CommentIndicator.Any(Function(p) row(0).ToString().StartsWith(p)) Then Continue For
+                    If efd IsNot Nothing AndAlso efd.IsComment(row) Then Continue For
                     Dim key = String.Join(ChrW(1), table.PrimaryKey.Select(Function(c) row(c).ToString()))
                     If Not seen.Add(key) Then EddError.Mark(row, Nothing, EddErrors.DuplicateKey, True)
                 Next

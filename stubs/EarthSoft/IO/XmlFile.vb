@@ -52,7 +52,7 @@ Namespace EarthSoft.EDP.IO
             For Each table As EddTable In efd.Tables
                 For Each row As DataRow In table.Rows
                     If row.RowState = DataRowState.Deleted Then Continue For
-                    If efd.CommentIndicator.Any(Function(p) row(0).ToString().StartsWith(p)) Then Continue For
+                    If efd.IsComment(row) Then Continue For
                     If handler IsNot Nothing AndAlso handler.CustomRowSaving(row, xDoc, xNsp) Then Continue For
                     If table.XmlSectionPath.Length = 0 Then Continue For
                     Dim sectionNode = NewSection(xDoc, table.XmlSectionPath)
