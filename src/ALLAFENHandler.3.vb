@@ -512,9 +512,9 @@ Partial Public Class ALLAFENHandler
         With e.Row
             If Not .IsNull("Activity_Start_Time_Zone") AndAlso Not .IsNull("Activity_End_Time_Zone") Then
                 ' _Err.Check will reset the Err.exception variable to an empty string
-                _Err.Parse(e.Row.GetColumnError(e.Row.Table.Columns("Activity_End_Time_Zone")))
+                _Err.Parse(e.Row.GetColumnError(e.Row.Table.Columns("Activity_End_Time_Zone")) & ";" & e.Row.GetColumnError(e.Row.Table.Columns("Activity_Start_Time_Zone")))
 
-                ' Either zone being an empty string, or error 69 already on the end zone, clears
+                ' Either zone being an empty string, or error 69 already on either zone, clears
                 ' Custom20 instead of comparing.
                 If Not (.Item("Activity_Start_Time_Zone").ToString() <> String.Empty AndAlso .Item("Activity_End_Time_Zone").ToString() <> String.Empty) OrElse _Err.Check(CType(69, EddErrors)) Then
                     Me.RemoveError(e.Row, e.Row.Table.Columns("Activity_End_Time_Zone"), EddErrors.Custom20)

@@ -563,9 +563,7 @@ Partial Public Class ALLAFENHandler
                 ERR79(e, e.Column.ColumnName, "Activity_Start_Time", SampleTransectRelation)
             Case 11
                 ERR83(e)
-                ' Here the fixed column name comes first and the changed column second, the
-                ' reverse of the ordinal 8 call.
-                ERR79(e, "Activity_End_Time", e.Column.ColumnName, SampleTransectRelation)
+                ERR79(e, e.Column.ColumnName, "Activity_End_Time", SampleTransectRelation)
             Case 9
                 ERR83(e)
                 ERR76(e)

@@ -52,13 +52,33 @@ Namespace EarthSoft.EDP
             RaiseEvent AfterDataLoad(Me)
         End Sub
 
-        ''' <summary>Re-runs the cell checks of every row of the table.</summary>
+        ''' <summary>Re-runs the table's checks: the duplicate keys, then row by row the lookups of
+        ''' every cell, the handler's checks of every cell and the row's RowChanged, as after an edit.</summary>
         Public Sub Refresh()
+            CheckKeys()
             For Each row As DataRow In Rows.Cast(Of DataRow)().ToList()
                 If row.RowState = DataRowState.Deleted OrElse row.RowState = DataRowState.Detached Then Continue For
                 For Each column As DataColumn In Columns
+                    CheckLookup(row, column)
+                Next
+                For Each column As DataColumn In Columns
                     CheckCell(row, column)
                 Next
+                OnRowChanged(New DataRowChangeEventArgs(row, DataRowAction.Change))
+            Next
+        End Sub
+
+        ''' <summary>Marks each row whose key an earlier data row already has with the duplicate-key
+        ''' code and clears it from the others, by the rows' current key values; comment rows are
+        ''' skipped.</summary>
+        Friend Sub CheckKeys()
+            If PrimaryKey.Length = 0 Then Return
+            Dim efd = TryCast(DataSet, EddFormatDefinition)
+            Dim seen As New HashSet(Of String)
+            For Each row As DataRow In Rows
+                If row.RowState = DataRowState.Deleted OrElse (efd IsNot Nothing AndAlso efd.IsComment(row)) Then Continue For
+                Dim key = String.Join(ChrW(1), PrimaryKey.Select(Function(c) row(c).ToString()))
+                EddError.Mark(row, Nothing, EddErrors.DuplicateKey, Not seen.Add(key))
             Next
         End Sub
 
@@ -72,12 +92,18 @@ Namespace EarthSoft.EDP
         ''' marked NotInLookup first, then the handler's checks for the cell run.
         ''' </summary>
         Protected Overrides Sub OnColumnChanged(ByVal e As DataColumnChangeEventArgs)
-            Dim eddColumn = TryCast(e.Column, EddColumn)
-            If eddColumn IsNot Nothing AndAlso eddColumn.Lookup IsNot Nothing Then
-                Dim missing = Not e.Row.IsNull(e.Column) AndAlso eddColumn.Lookup.Find(e.Row(e.Column)) < 0
-                EddError.Mark(e.Row, e.Column, EddErrors.NotInLookup, missing)
-            End If
+            CheckLookup(e.Row, e.Column)
             MyBase.OnColumnChanged(e)
+        End Sub
+
+        ''' <summary>Marks NotInLookup on a cell whose value is missing from its column's lookup,
+        ''' and clears it from the others.</summary>
+        Private Sub CheckLookup(ByVal row As DataRow, ByVal column As DataColumn)
+            Dim eddColumn = TryCast(column, EddColumn)
+            If eddColumn IsNot Nothing AndAlso eddColumn.Lookup IsNot Nothing Then
+                Dim missing = Not row.IsNull(column) AndAlso eddColumn.Lookup.Find(row(column)) < 0
+                EddError.Mark(row, column, EddErrors.NotInLookup, missing)
+            End If
         End Sub
 
         Public Sub InitializeLoad()

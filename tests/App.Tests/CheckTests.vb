@@ -175,13 +175,54 @@ Public Class CheckTests
         Dim rows = TestDelivery.DataRows(d, "Results")
         Assert.Equal("Lead", rows(0)("Characteristic_Name"))
         Assert.Equal("10:00:00", rows(0)("Analysis_Start_Time"))
-        Assert.Equal({64}, TestDelivery.Codes(d, "Results", 1))
         Assert.Equal("10:00:01", rows(1)("Analysis_Start_Time"))
         Assert.Equal("GMT", rows(1)("Analysis_Start_Time_Zone"))
         Assert.Equal("See Remark for TEXT", rows(2)("Result_Text"))
         Assert.Equal("sweet" & vbCrLf & "note", rows(2)("Result_Comment"))
         Assert.Equal("See Remark", rows(3)("Result_Text"))
         Assert.True(rows(3).IsNull("Result_Comment"))
+    End Sub
+
+    <Fact>
+    Public Sub DuplicateKeysAreCheckedAgainOnTheValuesAfterTheAfterLoad()
+        Dim d = New TestDelivery().
+            Add("Results", "Activity_ID=A1", "Characteristic_Name=pH", "Analysis_Start_Date=2026-05-02", "Analysis_Start_Time=10:00:00").
+            Add("Results", "Activity_ID=A1", "Characteristic_Name=pH", "Analysis_Start_Date=2026-05-02", "Analysis_Start_Time=10:00:00").
+            Add("Results", "Activity_ID=A1", "Characteristic_Name=Lead", "Analysis_Start_Date=2026-05-02", "Analysis_Start_Time=11:00:00").
+            Add("Results", "Activity_ID=A1", "Characteristic_Name=Pb", "Analysis_Start_Date=2026-05-02", "Analysis_Start_Time=11:00:00").Open()
+        ' The second pH row moved to 10:00:01 is no longer a duplicate; Pb remapped to Lead is one.
+        Assert.DoesNotContain(64, TestDelivery.Codes(d, "Results", 1))
+        Assert.Contains(64, TestDelivery.Codes(d, "Results", 3))
+    End Sub
+
+    <Fact>
+    Public Sub ActivityWithoutResultsIsFlaggedWhenOpenedBeforeThem()
+        Dim d = New TestDelivery().
+            Add("Activities", "Activity_ID=A1", "Activity_Type=Field Msr/Obs").
+            Add("Activities", "Activity_ID=A2", "Activity_Type=Field Msr/Obs").
+            Add("Results", "Activity_ID=A1", "Characteristic_Name=pH").Open()
+        Assert.DoesNotContain(116, TestDelivery.Codes(d, "Activities", 0))
+        Assert.Contains(116, TestDelivery.Codes(d, "Activities", 1))
+    End Sub
+
+    <Fact>
+    Public Sub UnknownTimeZoneIsMarkedNotCompared()
+        Dim d = New TestDelivery().
+            Add("Activities", "Activity_ID=A1", "Activity_Start_Time_Zone=EST", "Activity_End_Time_Zone=XYZ").
+            Add("Activities", "Activity_ID=A2", "Activity_Start_Time_Zone=XYZ", "Activity_End_Time_Zone=EST").Open()
+        Assert.Equal({69}, TestDelivery.Codes(d, "Activities", 0, "Activity_End_Time_Zone"))
+        Assert.True(Has(d, "Activities", 1, "Activity_Start_Time_Zone", EddErrors.NotInLookup))
+        Assert.False(Has(d, "Activities", 1, "Activity_End_Time_Zone", EddErrors.Custom20))
+    End Sub
+
+    <Fact>
+    Public Sub ActivityEndDateAfterTodayIsNotBeforeItsStart()
+        Dim d = New TestDelivery().
+            Add("Activities", "Activity_ID=A1", "Activity_Start_Date=2099-05-01", "Activity_Start_Time=09:00:00",
+                "Activity_End_Date=2099-05-01", "Activity_End_Time=10:00:00").
+            Add("Results", "Activity_ID=A1", "Characteristic_Name=pH").Open()
+        Assert.False(Has(d, "Activities", 0, "Activity_End_Date", EddErrors.Custom15))
+        Assert.False(Has(d, "Activities", 0, "Activity_End_Time", EddErrors.Custom15))
     End Sub
 
     <Fact>

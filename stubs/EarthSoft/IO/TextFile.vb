@@ -99,18 +99,9 @@ Namespace EarthSoft.EDP.IO
 
     ''' <summary>What every loader does when a table is filled.</summary>
     Friend Module Loader
-        ''' <summary>Marks each row whose key another, earlier data row already has with the
-        ''' duplicate-key code, then raises the table's AfterDataLoad.</summary>
+        ''' <summary>Marks the duplicate keys, then raises the table's AfterDataLoad.</summary>
         Friend Sub Finish(ByVal table As EddTable)
-            Dim efd = TryCast(table.DataSet, EddFormatDefinition)
-            If table.PrimaryKey.Length > 0 Then
-                Dim seen As New HashSet(Of String)
-                For Each row As DataRow In table.Rows
-                    If efd IsNot Nothing AndAlso efd.IsComment(row) Then Continue For
-                    Dim key = String.Join(ChrW(1), table.PrimaryKey.Select(Function(c) row(c).ToString()))
-                    If Not seen.Add(key) Then EddError.Mark(row, Nothing, EddErrors.DuplicateKey, True)
-                Next
-            End If
+            table.CheckKeys()
             table.OnAfterDataLoad()
         End Sub
     End Module
