@@ -1,5 +1,6 @@
 ' Stand-in for the host's commit: maps the delivery's rows into the package's target tables by the
-' format's mapping file (see ALLAFEN-map.xml for its form).
+' format's mapping file (see ALLAFEN-map.xml for its form), each delivery row through the
+' consecutive tables of its source before the next row.
 Imports System.Reflection
 Imports System.Xml
 
@@ -7,38 +8,46 @@ Namespace EarthSoft.EDP
 
     Public Class Commit
 
-        ''' <summary>For each target table of the mapping, in order, each source row (comment rows
-        ''' skipped) whose condition holds gives a row, added to the package table at once so that
-        ''' later functions find it. Returns the target tables in the order they were first named.</summary>
+        ''' <summary>Consecutive tables of the mapping that share a source are filled row by row: each
+        ''' source row (comment rows skipped) goes through them in order and gives a row in each whose
+        ''' condition holds, added to the package table at once so that later functions find it (the
+        ''' row's own earlier targets among them). Returns the target tables in the order they were
+        ''' first named.</summary>
         Public Shared Function Run(ByVal efd As EddFormatDefinition, ByVal mappingFile As String) As List(Of DataTable)
             Dim handler = efd.CustomHandler
             Dim targets As New List(Of DataTable)
             Dim doc As New XmlDocument()
             doc.Load(mappingFile)
-            For Each map As XmlElement In doc.DocumentElement.SelectNodes("table")
-                Dim target = efd.package.Tables(map.GetAttribute("name"))
-                If Not targets.Contains(target) Then targets.Add(target)
-                Dim condition = map.GetAttribute("condition")
-                For Each eddRow As DataRow In efd.Tables(map.GetAttribute("source")).Rows
+            Dim maps = doc.DocumentElement.SelectNodes("table").Cast(Of XmlElement)().ToList()
+            targets.AddRange(maps.Select(Function(m) efd.package.Tables(m.GetAttribute("name"))).Distinct())
+            Dim first = 0
+            While first < maps.Count
+                Dim group = maps.Skip(first).TakeWhile(Function(m) m.GetAttribute("source") = maps(first).GetAttribute("source")).ToList()
+                first += group.Count
+                For Each eddRow As DataRow In efd.Tables(group(0).GetAttribute("source")).Rows
                     If eddRow.RowState = DataRowState.Deleted OrElse efd.IsComment(eddRow) Then Continue For
-                    Dim targetRow = target.NewRow()
-                    If condition.Length > 0 AndAlso Not CBool(CallFunction(handler, condition, eddRow, targetRow)) Then Continue For
-                    For Each column As XmlElement In map.SelectNodes("column")
-                        Dim name = column.GetAttribute("name")
-                        Dim value As Object
-                        If column.HasAttribute("function") Then
-                            value = CallFunction(handler, column.GetAttribute("function"), eddRow, targetRow)
-                        ElseIf column.HasAttribute("source") Then
-                            Dim source = column.GetAttribute("source")
-                            value = handler.Remap(eddRow(source), source, eddRow, name, targetRow)
-                        Else
-                            value = column.GetAttribute("value")
-                        End If
-                        targetRow(name) = If(value, DBNull.Value)
+                    For Each map In group
+                        Dim target = efd.package.Tables(map.GetAttribute("name"))
+                        Dim condition = map.GetAttribute("condition")
+                        Dim targetRow = target.NewRow()
+                        If condition.Length > 0 AndAlso Not CBool(CallFunction(handler, condition, eddRow, targetRow)) Then Continue For
+                        For Each column As XmlElement In map.SelectNodes("column")
+                            Dim name = column.GetAttribute("name")
+                            Dim value As Object
+                            If column.HasAttribute("function") Then
+                                value = CallFunction(handler, column.GetAttribute("function"), eddRow, targetRow)
+                            ElseIf column.HasAttribute("source") Then
+                                Dim source = column.GetAttribute("source")
+                                value = handler.Remap(eddRow(source), source, eddRow, name, targetRow)
+                            Else
+                                value = column.GetAttribute("value")
+                            End If
+                            targetRow(name) = If(value, DBNull.Value)
+                        Next
+                        Add(target, targetRow)
                     Next
-                    Add(target, targetRow)
                 Next
-            Next
+            End While
             Return targets
         End Function
 

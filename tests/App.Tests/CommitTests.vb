@@ -107,4 +107,16 @@ Public Class CommitTests
         Assert.Equal("D", t("dt_test")(0)("fraction"))
         Assert.Equal(t("dt_test")(0)("test_id"), t("dt_result")(0)("test_id"))
     End Sub
+
+    <Fact>
+    Public Sub AResultFileTakesItsOwnRowsFileId()
+        Dim f = New TestDelivery().
+            Add("Activities", "Org_Code=ORG1", "Activity_ID=A1").
+            Add("Results", "Org_Code=ORG1", "Activity_ID=A1", "Characteristic_Name=Lead", "Result_Text=5", "File_Name_or_Resource_ID=ref1.pdf", "Result_File_Name=r1.png").
+            Add("Results", "Org_Code=ORG1", "Activity_ID=A1", "Characteristic_Name=Nitrate", "Result_Text=6", "File_Name_or_Resource_ID=ref2.pdf", "Result_File_Name=r2.png").
+            Open(Delivery.PackageWithDatabase(Path.Combine(Path.GetTempPath(), "allafen-" & Guid.NewGuid().ToString("N") & ".db"))).Commit().
+            First(Function(t) t.TableName = "dt_file").Rows.Cast(Of DataRow)().ToDictionary(Function(r) r("file_name").ToString(), Function(r) CInt(r("file_id")))
+        Assert.Equal({f("ref1.pdf"), f("ref2.pdf")}, {f("r1.png"), f("r2.png")})
+        Assert.NotEqual(f("ref1.pdf"), f("ref2.pdf"))
+    End Sub
 End Class
