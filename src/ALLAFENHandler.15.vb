@@ -16,10 +16,11 @@ Partial Public Class ALLAFENHandler
     Public Overrides Sub CustomColumnLoading(ByVal filename As String, ByVal column As EarthSoft.EDP.EddColumn, ByRef parentNode As System.Xml.XmlNode, ByVal eddRow As System.Data.DataRow, ByVal xNsp As System.Xml.XmlNamespaceManager)
         If column.ColumnName = "Place_Type" AndAlso column.Table.TableName = "Files" Then
             ' Builds the place type from the grandparent element's name, so an attachment under an
-            ' Organization element gives "OrganizationIdentifier", and one under Projects, Locations
-            ' or Activities gives Project_ID, Location_ID or Activity_ID: the values CustomRowSaving
-            ' switches on.
+            ' Organization element gives "OrganizationIdentifier", one under Projects, Locations
+            ' or Activities gives Project_ID, Location_ID or Activity_ID, and one directly under WQX
+            ' gives none: the values CustomRowSaving switches on.
             Select Case parentNode.ParentNode.LocalName
+                Case "WQX" : eddRow(column.ColumnName) = DBNull.Value
                 Case "Projects" : eddRow(column.ColumnName) = "Project_ID"
                 Case "Locations" : eddRow(column.ColumnName) = "Location_ID"
                 Case "Activities" : eddRow(column.ColumnName) = "Activity_ID"

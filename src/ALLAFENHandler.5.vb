@@ -23,7 +23,7 @@ Partial Public Class ALLAFENHandler
             Dim orgCode As String = r.Item("Org_Code").ToString().Replace("'", "''")
             Dim resultRows() As DataRow = Nothing
             Select Case r.Item("Place_Type").ToString
-                Case "Organization_ID"
+                Case "Organization_ID", "OrganizationIdentifier"
                     ' Organizations are matched on the code alone; the other three types must also
                     ' match Org_Code.
                     resultRows = Organization.Select(String.Format("Organization_ID='{0}'", code.Replace("'", "''")))
@@ -123,7 +123,7 @@ Partial Public Class ALLAFENHandler
                                     dbCachedData.Tables("dt_sample").Rows.Add(New Object() {facilityId, code, False})
                                 End If
                             End If
-                        Case "Organization_ID"
+                        Case "Organization_ID", "OrganizationIdentifier"
                             dr = dbCachedData.Tables("dt_facility").Rows.Find(New Object() {facilityId, code})
 
                             If dr IsNot Nothing Then

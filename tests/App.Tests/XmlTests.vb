@@ -37,7 +37,7 @@ Public Class XmlTests
         Assert.DoesNotContain("schemaLocation", text)
 
         Dim d = Delivery.Open({sample})
-        Assert.Equal({"QUABEVIK"}, Values(TestDelivery.DataRows(d, "Organization").Single(), "OrganizationIdentifier"))
+        Assert.Equal({"ORG1"}, Values(TestDelivery.DataRows(d, "Organization").Single(), "OrganizationIdentifier"))
         Assert.Equal({"L1"}, Values(TestDelivery.DataRows(d, "Locations").Single(), "Location_ID"))
         Assert.Equal({"B1"}, Values(TestDelivery.DataRows(d, "Activities").Single(), "Activity_ID"))
         Dim results = TestDelivery.DataRows(d, "Results")
@@ -49,7 +49,7 @@ Public Class XmlTests
                             "Frequency_Class_Descriptor_2", "Frequency_Class_Bounds_Unit_2", "Frequency_Class_Lower_Bound_2", "Frequency_Class_Upper_Bound_2", "Frequency_Class_Descriptor_3"))
         Assert.True(results(1).IsNull("Habit_Name_1"))
         ' The attachment sits under the Organization element: the place type comes from that name.
-        Assert.Equal({"survey.pdf", "OrganizationIdentifier", "QUABEVIK"}, Values(TestDelivery.DataRows(d, "Files").Single(), "File_Name_or_Resource_ID", "Place_Type", "Place_Code"))
+        Assert.Equal({"survey.pdf", "OrganizationIdentifier", "ORG1"}, Values(TestDelivery.DataRows(d, "Files").Single(), "File_Name_or_Resource_ID", "Place_Type", "Place_Code"))
     End Sub
 
     <Fact>
@@ -117,6 +117,21 @@ Public Class XmlTests
         Assert.Equal(2, projects.Count)
         Assert.Equal("NOPE", projects(1).SelectSingleNode("Project_ID").InnerText)
         Assert.Equal("n.pdf", projects(1).SelectSingleNode("AttachedBinaryObject/File_Name_or_Resource_ID").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub SavedFilesKeepTheirPlaceUnderTheOrganizationAndUnderWqx()
+        Dim d = New TestDelivery().
+            Add("Organization", "Organization_ID=ORG1", "OrganizationIdentifier=ORG1").
+            Add("Files", "Org_Code=ORG1", "File_Name_or_Resource_ID=o.pdf", "Place_Type=Organization_ID", "Place_Code=ORG1").
+            Add("Files", "Org_Code=ORG1", "File_Name_or_Resource_ID=w.pdf", "Place_Code=X").Open()
+        Dim written As XmlDocument = Nothing
+        Dim again = Delivery.Open({Save(d, written)})
+        Dim files = TestDelivery.DataRows(again, "Files").OrderBy(Function(r) r("File_Name_or_Resource_ID").ToString()).ToList()
+        ' Organization_ID comes back under its other name, OrganizationIdentifier; no place stays none.
+        Assert.Equal({"OrganizationIdentifier", "ORG1"}, Values(files(0), "Place_Type", "Place_Code"))
+        Assert.Equal({"", "X"}, Values(files(1), "Place_Type", "Place_Code"))
+        Assert.All(files, Sub(r) Assert.Equal("", r.GetColumnError("Place_Code")))
     End Sub
 
     <Fact>
