@@ -64,6 +64,13 @@ Public Class ZipTests
         Assert.Equal(kept, Attached(TestDelivery.DataRows(d, "Files").Single()))
     End Sub
 
+    <Fact>
+    Public Sub TabFileWithCommasInAFieldIsSplitOnTabs()
+        Dim d = New TestDelivery().Add("Organization", "Organization_ID=ORG1", "OrganizationIdentifier=Albany, NY, USA").Open()
+        Dim row = TestDelivery.DataRows(d, "Organization").Single()
+        Assert.Equal({"ORG1", "Albany, NY, USA"}, {row("Organization_ID"), row("OrganizationIdentifier")})
+    End Sub
+
     ''' <summary>Opens the zip as the example does, after prepare (if any) has changed the format.</summary>
     Private Shared Function OpenZip(ByVal zip As String, Optional ByVal prepare As Action(Of EddFormatDefinition) = Nothing) As Delivery
         If prepare Is Nothing Then Return Delivery.Open({zip})

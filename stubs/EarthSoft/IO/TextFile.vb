@@ -43,9 +43,9 @@ Namespace EarthSoft.EDP.IO
             Return True
         End Function
 
-        ''' <summary>Finds the field separator (tab, comma, pipe or semicolon, the most frequent in
-        ''' the first data line) and the text delimiter (a double or single quote that opens a
-        ''' field, else a double quote).</summary>
+        ''' <summary>Finds the field separator (tab if the first data line holds one, else comma, pipe
+        ''' or semicolon, the most frequent in it) and the text delimiter (a double or single quote
+        ''' that opens a field, else a double quote).</summary>
         Public Shared Sub GetFileType(ByVal reader As TextReader, ByRef separator As Char, ByRef delimiter As Char)
             Dim line = reader.ReadLine()
             Dim sample As String = Nothing
@@ -56,7 +56,7 @@ Namespace EarthSoft.EDP.IO
             End While
             If sample Is Nothing Then sample = String.Empty
             separator = ControlChars.Tab
-            Dim best = 0
+            Dim best = If(sample.Contains(ControlChars.Tab), Integer.MaxValue, 0)
             For Each candidate In {ControlChars.Tab, ","c, "|"c, ";"c}
                 Dim count = sample.Count(Function(ch) ch = candidate)
                 If count > best Then best = count : separator = candidate
