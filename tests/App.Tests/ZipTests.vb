@@ -71,6 +71,13 @@ Public Class ZipTests
         Assert.Equal({"ORG1", "Albany, NY, USA"}, {row("Organization_ID"), row("OrganizationIdentifier")})
     End Sub
 
+    <Fact>
+    Public Sub TabFileWithAFieldOpeningWithAnApostropheKeepsTheLaterFields()
+        Dim d = New TestDelivery().Add("Locations", "Org_Code=ORG1", "Location_ID=L1", "Location_Name='t Veld", "Latitude=52.1").Open()
+        Dim row = TestDelivery.DataRows(d, "Locations").Single()
+        Assert.Equal({"'t Veld", "52.1"}, {row("Location_Name"), row("Latitude")})
+    End Sub
+
     ''' <summary>Opens the zip as the example does, after prepare (if any) has changed the format.</summary>
     Private Shared Function OpenZip(ByVal zip As String, Optional ByVal prepare As Action(Of EddFormatDefinition) = Nothing) As Delivery
         If prepare Is Nothing Then Return Delivery.Open({zip})

@@ -44,8 +44,7 @@ Namespace EarthSoft.EDP.IO
         End Function
 
         ''' <summary>Finds the field separator (tab if the first data line holds one, else comma, pipe
-        ''' or semicolon, the most frequent in it) and the text delimiter (a double or single quote
-        ''' that opens a field, else a double quote).</summary>
+        ''' or semicolon, the most frequent in it) and the text delimiter (a double quote).</summary>
         Public Shared Sub GetFileType(ByVal reader As TextReader, ByRef separator As Char, ByRef delimiter As Char)
             Dim line = reader.ReadLine()
             Dim sample As String = Nothing
@@ -62,10 +61,6 @@ Namespace EarthSoft.EDP.IO
                 If count > best Then best = count : separator = candidate
             Next
             delimiter = """"c
-            For Each field In sample.Split(separator)
-                If field.StartsWith("'") Then delimiter = "'"c : Exit For
-                If field.StartsWith("""") Then Exit For
-            Next
         End Sub
 
         Friend Shared Function SplitFields(ByVal line As String, ByVal separator As Char, ByVal delimiter As Char) As List(Of String)
