@@ -78,6 +78,14 @@ Public Class ZipTests
         Assert.Equal({"'t Veld", "52.1"}, {row("Location_Name"), row("Latitude")})
     End Sub
 
+    <Fact>
+    Public Sub AccessValueWithALineBreakStaysInItsRow()
+        Dim efd = New Delivery().Efd
+        EarthSoft.EDP.IO.MdbFile.LoadCsv("Org_Code,Project_ID,Project_Description" & vbLf & "ORG1,P1,""first" & vbLf & "second""" & vbLf, efd.GetTable("Projects"))
+        Dim row = efd.Tables("Projects").Rows.Cast(Of DataRow)().Single()
+        Assert.Equal({"P1", "first" & vbLf & "second", "1"}, {row("Project_ID"), row("Project_Description"), row("line")})
+    End Sub
+
     ''' <summary>Opens the zip as the example does, after prepare (if any) has changed the format.</summary>
     Private Shared Function OpenZip(ByVal zip As String, Optional ByVal prepare As Action(Of EddFormatDefinition) = Nothing) As Delivery
         If prepare Is Nothing Then Return Delivery.Open({zip})
