@@ -55,11 +55,13 @@ Namespace EarthSoft.EDP.IO
             End While
             If sample Is Nothing Then sample = String.Empty
             separator = ControlChars.Tab
-            Dim best = If(sample.Contains(ControlChars.Tab), Integer.MaxValue, 0)
-            For Each candidate In {ControlChars.Tab, ","c, "|"c, ";"c}
-                Dim count = sample.Count(Function(ch) ch = candidate)
-                If count > best Then best = count : separator = candidate
-            Next
+            If Not sample.Contains(ControlChars.Tab) Then
+                Dim best = 0
+                For Each candidate In {","c, "|"c, ";"c}
+                    Dim count = sample.Count(Function(ch) ch = candidate)
+                    If count > best Then best = count : separator = candidate
+                Next
+            End If
             delimiter = """"c
         End Sub
 
