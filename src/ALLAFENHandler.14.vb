@@ -560,10 +560,10 @@ Partial Public Class ALLAFENHandler
             Return originalValue
         End If
         Dim filter As String, v = originalValue.ToString
-        ' Each of [ ] % * is wrapped in brackets so it matches literally in the Select filter.
-        ' When both brackets occur, a single pass over the characters wraps each one once, so
+        ' Each of [ ] % * is wrapped in brackets so it matches literally in the Select filter's
+        ' LIKE. When a bracket occurs, a single pass over the characters wraps each one once, so
         ' brackets added here are not wrapped again.
-        If v.Contains("[") AndAlso v.Contains("]") Then
+        If v.Contains("[") OrElse v.Contains("]") Then
             Dim sb = New StringBuilder(v.Length)
             For i = 0 To (v.Length - 1)
                 Select Case CStr(v(i))
@@ -579,7 +579,7 @@ Partial Public Class ALLAFENHandler
         End If
         ' Single quotes are doubled after the bracket wrapping so the value stays inside the
         ' quoted literal.
-        filter = String.Format("EXTERNAL_FIELD = '{0}' and EXTERNAL_VALUE = '{1}'", sourceColumn, v.Replace("'", "''"))
+        filter = String.Format("EXTERNAL_FIELD = '{0}' and EXTERNAL_VALUE like '{1}'", sourceColumn, v.Replace("'", "''"))
         Dim rs() As DataRow = rt_remap_detail.Select(filter)
         ' Only one matching row remaps the value. No match, or several matches, keeps the original
         ' value.
