@@ -185,10 +185,12 @@ Partial Public Class ALLAFENHandler
                                 ElseIf fSection.Columns.Contains("file_name") Then
                                     fNameCol = "file_name"
                                 End If
+                                If fNameCol.Length = 0 Then Continue For
                                 ' A workbook named in a file section row is an attachment, not
-                                ' data. Single quotes are doubled so names like "o'brien.xls" stay
-                                ' valid in the Select filter.
-                                xRows = fSection.Select(String.Format("{0} = '{1}'", fNameCol, zEntry.Name.Replace("'", "''")))
+                                ' data. The column name is bracketed and single quotes are doubled
+                                ' so names like "file name" and "o'brien.xls" stay valid in the
+                                ' Select filter.
+                                xRows = fSection.Select(String.Format("[{0}] = '{1}'", fNameCol, zEntry.Name.Replace("'", "''")))
                                 If xRows.Length > 0 Then
                                     Exit For
                                 End If
@@ -265,8 +267,6 @@ Partial Public Class ALLAFENHandler
                 Next
             End If
 
-            '-- reset the load mode
-            efd.LoadMode = origLoadMode
             Return loadDS
         Catch zEx As CancelLoadException
             _Log.Debug(zEx.Message, zEx)
@@ -276,6 +276,8 @@ Partial Public Class ALLAFENHandler
             _Log.Debug(ex.Message, ex)
             Throw ex
         Finally
+            '-- reset the load mode
+            efd.LoadMode = origLoadMode
             If (Not zFile Is Nothing) Then
                 zFile.Close()
             End If

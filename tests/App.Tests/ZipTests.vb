@@ -16,13 +16,14 @@ Public Class ZipTests
             Add("Organization", "Organization_ID=ORG1", "OrganizationIdentifier=Q").
             Add("Files", "Org_Code=ORG1", "File_Name_or_Resource_ID=report.pdf", "Place_Type=Location_ID", "Place_Code=L1").
             Add("Files", "Org_Code=ORG1", "File_Name_or_Resource_ID=Organization.txt"))
-        Dim zip = MakeZip(texts.Concat({("report.pdf", Pdf), ("photo.png", Png)}).ToArray())
+        Dim zip = MakeZip(texts.Concat({("report.pdf", Pdf), ("photo.png", Png), ("projects.xlsx", Workbook(("Projects", {({"ORG1", "P1"})})))}).ToArray())
         Dim d = OpenZip(zip, If(configured, Nothing, Sub(efd As EddFormatDefinition)
                                                           Dim t = efd.GetTable("Files")
                                                           t.FileNameColumn = "" : t.FileContentColumn = "" : t.FileDateColumn = "" : t.FileTypeColumn = ""
                                                       End Sub))
 
         Assert.Equal("Q", TestDelivery.DataRows(d, "Organization").Single()("OrganizationIdentifier"))
+        Assert.Equal("P1", TestDelivery.DataRows(d, "Projects").Single()("Project_ID"))
         Dim files = TestDelivery.DataRows(d, "Files")
         Assert.Equal(3, files.Count)
         Assert.Equal(Pdf, Attached(files(0)))
@@ -62,6 +63,13 @@ Public Class ZipTests
         Dim d = OpenZip(zip)
         Assert.Equal("LOADED", TestDelivery.DataRows(d, "Organization").Single()("OrganizationIdentifier"))
         Assert.Equal(kept, Attached(TestDelivery.DataRows(d, "Files").Single()))
+    End Sub
+
+    <Fact>
+    Public Sub FailedZipLoadRestoresTheLoadMode()
+        Dim d As New Delivery()
+        Assert.ThrowsAny(Of Exception)(Function() d.Handler.Open(MakeZip({("broken.xml", Encoding.ASCII.GetBytes("<WQX>"))}), d.Efd))
+        Assert.Equal(EddFormatDefinition.EddLoadModes.Preserve, d.Efd.LoadMode)
     End Sub
 
     <Fact>
