@@ -501,25 +501,25 @@ Partial Public Class ALLAFENHandler
                         If pCode = String.Empty Then
                             xPath = "Document/Payload/WQX/Organization[not(OrganizationDescription/OrganizationIdentifier[text()])]"
                         Else
-                            xPath = String.Format("Document/Payload/WQX/Organization[OrganizationDescription/OrganizationIdentifier[text()='{0}']]", pCode)
+                            xPath = String.Format("Document/Payload/WQX/Organization[OrganizationDescription/OrganizationIdentifier[text()={0}]]", XPathLiteral(pCode))
                         End If
                     Case "Project_ID"
                         If pCode = String.Empty Then
                             xPath = "Document/Payload/WQX/Organization/Projects[not(Project_ID[text()])]"
                         Else
-                            xPath = String.Format("Document/Payload/WQX/Organization/Projects[Project_ID[text()='{0}']]", pCode)
+                            xPath = String.Format("Document/Payload/WQX/Organization/Projects[Project_ID[text()={0}]]", XPathLiteral(pCode))
                         End If
                     Case "Location_ID"
                         If pCode = String.Empty Then
                             xPath = "Document/Payload/WQX/Organization/Locations[not(MonitoringLocationIdentity/Location_ID[text()])]"
                         Else
-                            xPath = String.Format("Document/Payload/WQX/Organization/Locations[MonitoringLocationIdentity/Location_ID[text()='{0}']]", pCode)
+                            xPath = String.Format("Document/Payload/WQX/Organization/Locations[MonitoringLocationIdentity/Location_ID[text()={0}]]", XPathLiteral(pCode))
                         End If
                     Case "Activity_ID"
                         If pCode = String.Empty Then
                             xPath = "Document/Payload/WQX/Organization/Activities[not(ActivityDescription/Activity_ID[text()])]"
                         Else
-                            xPath = String.Format("Document/Payload/WQX/Organization/Activities[ActivityDescription/Activity_ID[text()='{0}']]", pCode)
+                            xPath = String.Format("Document/Payload/WQX/Organization/Activities[ActivityDescription/Activity_ID[text()={0}]]", XPathLiteral(pCode))
                         End If
                 End Select
 

@@ -275,7 +275,7 @@ Partial Public Class ALLAFENHandler
                             ' OrganizationIdentifier is added only when the organization has no
                             ' description yet. A description holding a different identifier still
                             ' counts as found.
-                            Dim organizationDescriptionNode As XmlNode = orgNode.SelectSingleNode(String.Format("./OrganizationDescription/OrganizationIdentifier[text()='{0}'] | ./OrganizationDescription", placeCode), xNsp)
+                            Dim organizationDescriptionNode As XmlNode = orgNode.SelectSingleNode(String.Format("./OrganizationDescription/OrganizationIdentifier[text()={0}] | ./OrganizationDescription", XPathLiteral(placeCode)), xNsp)
                             If organizationDescriptionNode Is Nothing Then
                                 organizationDescriptionNode = orgNode.SelectSingleNode(String.Format("./OrganizationDescription"), xNsp)
                                 If organizationDescriptionNode Is Nothing Then
@@ -295,7 +295,7 @@ Partial Public Class ALLAFENHandler
                         ' it once.
                         Case "projects"
                             Dim projectNode As XmlNode = sectionNode.ParentNode
-                            Dim projectId As XmlNode = projectNode.SelectSingleNode(String.Format("./Project_ID[text()='{0}']", placeCode), xNsp)
+                            Dim projectId As XmlNode = projectNode.SelectSingleNode(String.Format("./Project_ID[text()={0}]", XPathLiteral(placeCode)), xNsp)
                             If projectId Is Nothing Then
                                 childNode = xDoc.CreateElement("Project_ID", Nothing)
                                 textNode = xDoc.CreateNode(XmlNodeType.Text, Nothing, Nothing)
@@ -310,7 +310,7 @@ Partial Public Class ALLAFENHandler
                             ' A Location_ID with the same text stops the insert. Otherwise the ID
                             ' goes into the first MonitoringLocationIdentity, which is created
                             ' when absent.
-                            Dim locationIdNode As XmlNode = locationNode.SelectSingleNode(String.Format("./MonitoringLocationIdentity/Location_ID[text()='{0}']", placeCode), xNsp)
+                            Dim locationIdNode As XmlNode = locationNode.SelectSingleNode(String.Format("./MonitoringLocationIdentity/Location_ID[text()={0}]", XPathLiteral(placeCode)), xNsp)
                             If locationIdNode Is Nothing Then
                                 locationIdNode = locationNode.SelectSingleNode(String.Format("./MonitoringLocationIdentity"), xNsp)
                                 If locationIdNode Is Nothing Then
@@ -330,7 +330,7 @@ Partial Public Class ALLAFENHandler
 
                             ' Same pattern as locations: a matching Activity_ID stops the insert,
                             ' otherwise the ID goes into the first ActivityDescription.
-                            Dim activityId As XmlNode = activityNode.SelectSingleNode(String.Format("./ActivityDescription/Activity_ID[text()='{0}']", placeCode), xNsp)
+                            Dim activityId As XmlNode = activityNode.SelectSingleNode(String.Format("./ActivityDescription/Activity_ID[text()={0}]", XPathLiteral(placeCode)), xNsp)
                             If activityId Is Nothing Then
                                 activityId = activityNode.SelectSingleNode(String.Format("./ActivityDescription"), xNsp)
                                 If activityId Is Nothing Then
@@ -380,7 +380,7 @@ Partial Public Class ALLAFENHandler
                             ' Rows that write to the same parent are merged. If a sibling has the
                             ' same name and the same trimmed text, nothing is added. For example,
                             ' two rows with "PDF" in the same column leave one element.
-                            Dim existingNode As XmlNode = currentNode.SelectSingleNode(String.Format("./{0}[text()='{1}']", xpath, value), xNsp)
+                            Dim existingNode As XmlNode = currentNode.SelectSingleNode(String.Format("./{0}[text()={1}]", xpath, XPathLiteral(value)), xNsp)
                             If Not existingNode Is Nothing Then Continue For
 
                             Dim valuenode As XmlNode = xDoc.CreateNode(XmlNodeType.Text, Nothing, Nothing)
@@ -410,6 +410,16 @@ Partial Public Class ALLAFENHandler
             End If
         Next
     End Sub
+
+    ''' <summary>
+    ''' The value as an XPath string literal: in single quotes, in double quotes when it holds a
+    ''' single quote, or joined by concat() when it holds both.
+    ''' </summary>
+    Private Shared Function XPathLiteral(ByVal value As String) As String
+        If Not value.Contains("'") Then Return "'" & value & "'"
+        If Not value.Contains("""") Then Return """" & value & """"
+        Return "concat('" & value.Replace("'", "', ""'"", '") & "')"
+    End Function
 
     ''' <summary>
     ''' Date is bracketed because it is a Visual Basic keyword.

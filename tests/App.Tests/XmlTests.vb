@@ -107,16 +107,18 @@ Public Class XmlTests
             Add("Organization", "Organization_ID=ORG1", "OrganizationIdentifier=Q").
             Add("Projects", "Org_Code=ORG1", "Project_ID=P1").
             Add("Files", "Org_Code=ORG1", "File_Name_or_Resource_ID=w.pdf", "Place_Code=X").
-            Add("Files", "Org_Code=ORG1", "File_Name_or_Resource_ID=n.pdf", "Place_Type=Project_ID", "Place_Code=NOPE").Open()
+            Add("Files", "Org_Code=ORG1", "File_Name_or_Resource_ID=n.pdf", "Place_Type=Project_ID", "Place_Code=NOPE").
+            Add("Files", "Org_Code=ORG1", "File_Name_or_Resource_ID=o'neil.pdf", "Place_Type=Project_ID", "Place_Code=P'2").Open()
         Dim written As XmlDocument = Nothing
         Dim doc = Plain(d, Save(d, written))
         ' No place type: attached straight under WQX, the code as its Identifier.
         Assert.Equal("X", doc.SelectSingleNode("Document/Payload/WQX/AttachedBinaryObject[File_Name_or_Resource_ID='w.pdf']/Identifier").InnerText)
-        ' No project with that code: a new Projects element under the organization holds it.
+        ' No project with that code: a new Projects element under the organization holds it, apostrophes and all.
         Dim projects = doc.SelectNodes("Document/Payload/WQX/Organization/Projects")
-        Assert.Equal(2, projects.Count)
+        Assert.Equal(3, projects.Count)
         Assert.Equal("NOPE", projects(1).SelectSingleNode("Project_ID").InnerText)
         Assert.Equal("n.pdf", projects(1).SelectSingleNode("AttachedBinaryObject/File_Name_or_Resource_ID").InnerText)
+        Assert.Equal({"P'2", "o'neil.pdf"}, {projects(2).SelectSingleNode("Project_ID").InnerText, projects(2).SelectSingleNode("AttachedBinaryObject/File_Name_or_Resource_ID").InnerText})
     End Sub
 
     <Fact>
