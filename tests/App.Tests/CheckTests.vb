@@ -149,6 +149,7 @@ Public Class CheckTests
         Assert.True(Has(d, "ActivitySites", 2, "Elevation_Unit", EddErrors.ValueRequired))
         Assert.True(Has(d, "Indices", 0, "File_Name_or_Resource_ID", EddErrors.RequiredPublicationLiteratureReference))
         Assert.Empty(TestDelivery.DataRows(d, "Metrics")(0).GetColumnsInError())
+        Assert.True(Has(d, "Metrics", 1, "Metric_ID", EddErrors.ValueNotAllowed))
         Assert.True(Has(d, "Metrics", 1, "Index_ID", EddErrors.TableReact2))
         Assert.True(Has(d, "Metrics", 1, "Metric_Value", EddErrors.ValueRequired))
         Assert.Empty(TestDelivery.DataRows(d, "Files")(0).GetColumnsInError())
