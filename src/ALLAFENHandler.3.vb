@@ -421,9 +421,9 @@ Partial Public Class ALLAFENHandler
         With e.Row
             Dim ValidQualifiers As String() = {"K", "KJ", "U"}
 
-            ' Clearing first removes Custom18 left from earlier values. The Else branches below
-            ' also remove, so a later pair that passes clears Result_Text's error even if an
-            ' earlier pair set it.
+            ' Clearing first removes Custom18 left from earlier values. The later Else branches
+            ' clear only their limit column, so a pair that passes keeps Result_Text's error from
+            ' an earlier pair.
             Me.RemoveError(e.Row, .Table.Columns("Result_Text"), EddErrors.Custom18)
             Me.RemoveError(e.Row, .Table.Columns("Method_Detection_Limit"), EddErrors.Custom18)
             Me.RemoveError(e.Row, .Table.Columns("Lower_Quantification_Limit"), EddErrors.Custom18)
@@ -452,7 +452,6 @@ Partial Public Class ALLAFENHandler
                         Me.AddError(e.Row, .Table.Columns("Result_Text"), EddErrors.Custom18)
                         Me.AddError(e.Row, .Table.Columns("Lower_Quantification_Limit"), EddErrors.Custom18)
                     Else
-                        Me.RemoveError(e.Row, .Table.Columns("Result_Text"), EddErrors.Custom18)
                         Me.RemoveError(e.Row, .Table.Columns("Lower_Quantification_Limit"), EddErrors.Custom18)
                     End If
                 End If
@@ -463,7 +462,6 @@ Partial Public Class ALLAFENHandler
                         Me.AddError(e.Row, .Table.Columns("Result_Text"), EddErrors.Custom18)
                         Me.AddError(e.Row, .Table.Columns("Upper_Quantification_Limit"), EddErrors.Custom18)
                     Else
-                        Me.RemoveError(e.Row, .Table.Columns("Result_Text"), EddErrors.Custom18)
                         Me.RemoveError(e.Row, .Table.Columns("Upper_Quantification_Limit"), EddErrors.Custom18)
                     End If
                 End If

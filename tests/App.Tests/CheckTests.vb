@@ -100,7 +100,7 @@ Public Class CheckTests
                 "Result_Text=<0.5", "Analytical_Method_ID=200.8", "Analysis_Start_Date=2026-05-02", "Analysis_Start_Time=10:00:00", "Analysis_Start_Time_Zone=XYZ").
             Add("Results", "Activity_ID=A1", "Characteristic_Name=Nitrate", "Result_Detection_Condition=Not Detected", "Result_Text=<0.5", "Result_Unit=mg/L").
             Add("Results", "Activity_ID=A1", "Characteristic_Name=pH", "Result_Detection_Condition=Detected and Quantified", "Result_Text=0.4",
-                "Method_Detection_Limit=5", "Lower_Quantification_Limit=2", "Result_Qualifier=ZZ", "Subject_Taxon=Salmo").
+                "Method_Detection_Limit=5", "Lower_Quantification_Limit=2", "Upper_Quantification_Limit=9", "Result_Qualifier=ZZ", "Subject_Taxon=Salmo").
             Add("Results", "Activity_ID=A1", "Characteristic_Name=pH", "Result_Text=0.4", "Method_Detection_Limit=1", "Result_Qualifier=kj", "Result_Unit=u", "Result_Type=Actual").Open()
         Assert.True(Has(d, "Results", 0, "Filtered_Fraction", EddErrors.FilteredFractionMustReported))
         Assert.True(Has(d, "Results", 0, "Result_Detection_Condition", EddErrors.ERR29))
@@ -117,6 +117,8 @@ Public Class CheckTests
         Assert.True(Has(d, "Results", 2, "Result_Qualifier", EddErrors.InvalidValue))
         Assert.True(Has(d, "Results", 2, "Method_Detection_Limit", EddErrors.Custom17))
         Assert.True(Has(d, "Results", 2, "Method_Detection_Limit", EddErrors.Custom18))
+        ' Within the upper limit does not clear the error of being below the lower limits.
+        Assert.True(Has(d, "Results", 2, "Result_Text", EddErrors.Custom18))
         Assert.True(Has(d, "Results", 2, "Result_Unit", EddErrors.ERR125))
         Assert.True(Has(d, "Results", 2, "Result_Unit", EddErrors.ValueRequired))
         Assert.True(Has(d, "Results", 2, "Biological_Intent", EddErrors.Custom7))
