@@ -281,7 +281,7 @@ Partial Public Class ALLAFENHandler
                                     ' user reported that current data file did not have a one-to-one relationship;
                                     ' in this case, the set was of interest and indicated that the data provider
                                     ' was trying to indicate an entre set and the code was a remark about the set.
-                                    If xmlEnum.UnhandledAttributes.Length > 0 Then
+                                    If xmlEnum.UnhandledAttributes IsNot Nothing AndAlso xmlEnum.UnhandledAttributes.Length > 0 Then
                                         ' Only the first extra attribute is read, as the
                                         ' characteristic the code applies to. Without it,
                                         ' characteristic_name stays DBNull.
@@ -305,7 +305,7 @@ Partial Public Class ALLAFENHandler
                                     ' trailing spaces.
                                     rw("activity_code") = xmlEnum.Value.Trim
 
-                                    If xmlEnum.UnhandledAttributes.Length > 0 Then
+                                    If xmlEnum.UnhandledAttributes IsNot Nothing AndAlso xmlEnum.UnhandledAttributes.Length > 0 Then
                                         ' The meaning of each attribute depends on its position.
                                         ' The first attribute is read as location_required and the
                                         ' second as analytical_method_required, so swapping their
@@ -313,7 +313,7 @@ Partial Public Class ALLAFENHandler
                                         rw("location_required") = xmlEnum.UnhandledAttributes(0).Value.Trim
                                     End If
 
-                                    If xmlEnum.UnhandledAttributes.Length > 1 Then
+                                    If xmlEnum.UnhandledAttributes IsNot Nothing AndAlso xmlEnum.UnhandledAttributes.Length > 1 Then
                                         rw("analytical_method_required") = xmlEnum.UnhandledAttributes(1).Value.Trim
                                     End If
 

@@ -23,6 +23,19 @@ Public Class CheckTests
     End Sub
 
     <Fact>
+    Public Sub EnumerationsWithoutExtraAttributesLoad()
+        Dim source = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Format")
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "allafen-" & Guid.NewGuid().ToString("N"))).FullName
+        File.Copy(Path.Combine(source, "ALLAFEN.xsd"), Path.Combine(folder, "ALLAFEN.xsd"))
+        File.WriteAllText(Path.Combine(folder, "ALLAFEN-enum.xsd"), File.ReadAllText(Path.Combine(source, "ALLAFEN-enum.xsd")).
+            Replace("<xs:restriction base=""xs:string"">", "<xs:restriction base=""xs:string""><xs:enumeration value=""Other""/>"))
+        Dim efd = EddFormatDefinition.FromFile(Path.Combine(folder, "ALLAFEN.xsd"), Package.FromFolder(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "package")))
+        Dim handler As New ALLAFENHandler()
+        efd.CustomHandler = handler
+        handler.AddDataHandlers(efd)
+    End Sub
+
+    <Fact>
     Public Sub ActivityTypeIsTakenFromTheDataRowNotAnEarlierCommentRow()
         Dim d = New TestDelivery().
             Add("Activities", "Org_Code=#old", "Activity_ID=A1", "Activity_Type=Field Msr/Obs").
