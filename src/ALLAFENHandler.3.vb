@@ -525,11 +525,14 @@ Partial Public Class ALLAFENHandler
                 Dim startRows() As DataRow
                 Dim endRows() As DataRow
                 ' Single quotes are doubled so a code containing an apostrophe stays a valid
-                ' DataTable.Select string literal.
+                ' DataTable.Select string literal. A code missing from rt_timezone clears Custom20,
+                ' as error 69 does.
                 startRows = rt_timezone.Select(String.Format("timezone_code = '{0}'", .Item("Activity_Start_Time_Zone").ToString().Replace("'", "''")))
+                If startRows.Length = 0 Then Me.RemoveError(e.Row, e.Row.Table.Columns("Activity_End_Time_Zone"), EddErrors.Custom20) : Return
                 ' Only the first matching row's timezone_name is used.
                 StartTimeZone = CStr(startRows(0)("timezone_name"))
                 endRows = rt_timezone.Select(String.Format("timezone_code = '{0}'", .Item("Activity_End_Time_Zone").ToString().Replace("'", "''")))
+                If endRows.Length = 0 Then Me.RemoveError(e.Row, e.Row.Table.Columns("Activity_End_Time_Zone"), EddErrors.Custom20) : Return
                 EndTimeZone = CStr(endRows(0)("timezone_name"))
 
                 ' Compares the text before the first space in each name. The match is exact and
