@@ -591,12 +591,13 @@ Partial Public Class ALLAFENHandler
 
 #Region "ERR62 Activity_ID must not exist in dt_activity.activity_code if Location_ID is not blank"
     ''' <summary>
-    ''' An Activity_ID with no rows in Activities gets TableReact2. If rows exist but none is a
-    ''' non-comment row with a Location_ID, it gets ActivityLocationRequired. A blank Activity_ID
-    ''' clears only ActivityLocationRequired.
+    ''' An Activity_ID with no rows in Activities gets TableReact2; any other clears it. If rows
+    ''' exist but none is a non-comment row with a Location_ID, it gets ActivityLocationRequired.
+    ''' A blank Activity_ID clears both.
     ''' </summary>
     Public Sub ERR62(ByVal e As System.Data.DataColumnChangeEventArgs)
         Dim eddRow As DataRow = e.Row
+        RemoveError(e.Row, e.Row.Table.Columns("Activity_ID"), EddErrors.TableReact2)
         If eddRow("Activity_ID").ToString <> String.Empty Then
             Dim activityRows() As DataRow = Activities.Select(String.Format("Activity_ID='{0}'", eddRow("Activity_ID").ToString.Replace("'", "''")))
             If activityRows.Length > 0 Then

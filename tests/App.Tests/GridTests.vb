@@ -64,6 +64,16 @@ Public Class GridTests
     End Sub
 
     <Fact>
+    Public Sub ActivitySitesEditOfActivityToAnExistingOneClearsTheMissingParent()
+        Dim d = New TestDelivery().Add("Activities", "Activity_ID=A1", "Location_ID=L1").Add("ActivitySites", "Activity_ID=A9").Open()
+        Dim row = TestDelivery.DataRows(d, "ActivitySites")(0)
+        Assert.Contains(206, Codes(row, "Activity_ID"))
+        Dim grid As New EddGrid(d.Efd)
+        grid.Update(grid.Cell(row, "Activity_ID"), "A1")
+        Assert.DoesNotContain(206, Codes(row, "Activity_ID"))
+    End Sub
+
+    <Fact>
     Public Sub CountyListFollowsTheState()
         Dim d = New TestDelivery().Add("Locations", "Org_Code=ORG1", "Park_Code=PARK", "Location_ID=PARK_L1").Open()
         Dim row = TestDelivery.DataRows(d, "Locations")(0)
