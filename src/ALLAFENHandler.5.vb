@@ -131,10 +131,8 @@ Partial Public Class ALLAFENHandler
                                     foundInDatabase = True
                                 End If
                             Else
-                                ' This count depends on facility_id alone. The cache row still
-                                ' keys on the code as well, so each distinct code for one facility
-                                ' makes its own query.
-                                cmd = FormatDefinition.package.Connection.CreateCommand("select count(*) from dt_facility where facility_id = @facility_id")
+                                ' The organization code must be the facility's own code.
+                                cmd = FormatDefinition.package.Connection.CreateCommand("select count(*) from dt_facility where facility_id = @facility_id and facility_code = @facility_code")
                                 cmd.Parameters.Add(FormatDefinition.package.Connection.CreateDataParameter("@facility_id", facilityId, DbType.Int32))
                                 cmd.Parameters.Add(FormatDefinition.package.Connection.CreateDataParameter("@facility_code", code, DbType.String))
                                 FormatDefinition.package.Connection.PrepareTextCommand(cmd)

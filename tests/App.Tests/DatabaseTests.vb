@@ -34,15 +34,16 @@ Public Class DatabaseTests
             Add("Files", "Org_Code=ORG1", "File_Name_or_Resource_ID=b.pdf", "Place_Type=Project_ID", "Place_Code=PRJ2").
             Add("Files", "Org_Code=ORG1", "File_Name_or_Resource_ID=c.pdf", "Place_Type=Location_ID", "Place_Code=PARK_L3").
             Add("Files", "Org_Code=ORG1", "File_Name_or_Resource_ID=d.pdf", "Place_Type=Activity_ID", "Place_Code=A8").
-            Add("Files", "Org_Code=ORG1", "File_Name_or_Resource_ID=e.pdf", "Place_Type=Activity_ID", "Place_Code=B1").Open(package)
-        Dim place65 = Function() Enumerable.Range(0, 5).Select(Function(i) TestDelivery.Codes(d, "Files", i, "Place_Code").Contains(EddErrors.ERR65)).ToArray()
-        Assert.Equal({False, False, False, False, True}, place65())
+            Add("Files", "Org_Code=ORG1", "File_Name_or_Resource_ID=e.pdf", "Place_Type=Activity_ID", "Place_Code=B1").
+            Add("Files", "Org_Code=ORG1", "File_Name_or_Resource_ID=f.pdf", "Place_Type=Organization_ID", "Place_Code=ORG9").Open(package)
+        Dim place65 = Function() Enumerable.Range(0, 6).Select(Function(i) TestDelivery.Codes(d, "Files", i, "Place_Code").Contains(EddErrors.ERR65)).ToArray()
+        Assert.Equal({False, False, False, False, True, True}, place65())
         ' With the rows gone from the database, checking again still finds them: what was asked is kept.
         For Each table In {"dt_task", "dt_location", "dt_sample"}
             package.Connection.CreateCommand("delete from " & table).ExecuteNonQuery()
         Next
         d.Efd.CheckAll()
-        Assert.Equal({False, False, False, False, True}, place65())
+        Assert.Equal({False, False, False, False, True, True}, place65())
     End Sub
 
     <Fact>
