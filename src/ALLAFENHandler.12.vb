@@ -40,7 +40,8 @@ Partial Public Class ALLAFENHandler
             Case 36
                 ' A time-zone edit re-checks the zone, then the date, then the time of the
                 ' analysis start.
-                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Analysis_Start_Time"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Analysis_Start_Time_Zone"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Analysis_Start_Date"))
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Analysis_Start_Time"))
             Case 47
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Group_Summary_Count_or_Weight"))

@@ -67,10 +67,12 @@ Partial Public Class ALLAFENHandler
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Activity_Upper_Depth"))
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Activity_Lower_Depth"))
 
-            ' Only the unit cell itself is re-checked here. Unlike the depth cases, this does not
-            ' refresh Activity_Depth or the upper and lower depths.
+            ' A unit edit re-checks the depth and the upper and lower depths, which are checked
+            ' against the unit.
             Case "Activity_Depth_Unit"
-                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Activity_Depth_Unit"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Activity_Depth"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Activity_Upper_Depth"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("Activity_Lower_Depth"))
 
             ' The value and unit pairs from here on are wired both ways, so editing either half
             ' updates the error on the other.
