@@ -105,8 +105,7 @@ Partial Public Class ALLAFENHandler
     End Sub
 
     ''' <summary>
-    ''' Acts only when column 74 is populated. With it null, nothing is added or removed here, so
-    ''' earlier Custom6 errors on 75 to 77 stay until another check clears them.
+    ''' Acts when column 74 is populated. With it null, Custom6 is cleared from 75 to 77.
     ''' </summary>
     Private Sub ERR30(ByVal e As DataColumnChangeEventArgs)
         With e.Row
@@ -144,6 +143,10 @@ Partial Public Class ALLAFENHandler
                     Me.RemoveError(e.Row, e.Row.Table.Columns(76), EddErrors.Custom6)
                     Me.RemoveError(e.Row, e.Row.Table.Columns(77), EddErrors.Custom6)
                 End If
+            Else
+                Me.RemoveError(e.Row, e.Row.Table.Columns(75), EddErrors.Custom6)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(76), EddErrors.Custom6)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(77), EddErrors.Custom6)
             End If
 
         End With
@@ -180,6 +183,10 @@ Partial Public Class ALLAFENHandler
                     Me.RemoveError(e.Row, e.Row.Table.Columns(80), EddErrors.Custom6)
                     Me.RemoveError(e.Row, e.Row.Table.Columns(81), EddErrors.Custom6)
                 End If
+            Else
+                Me.RemoveError(e.Row, e.Row.Table.Columns(79), EddErrors.Custom6)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(80), EddErrors.Custom6)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(81), EddErrors.Custom6)
             End If
 
 
@@ -218,6 +225,10 @@ Partial Public Class ALLAFENHandler
                     Me.RemoveError(e.Row, e.Row.Table.Columns(84), EddErrors.Custom6)
                     Me.RemoveError(e.Row, e.Row.Table.Columns(85), EddErrors.Custom6)
                 End If
+            Else
+                Me.RemoveError(e.Row, e.Row.Table.Columns(83), EddErrors.Custom6)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(84), EddErrors.Custom6)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(85), EddErrors.Custom6)
             End If
 
         End With
@@ -306,9 +317,9 @@ Partial Public Class ALLAFENHandler
                         OrElse SampleActivityRow.RowState = DataRowState.Detached) _
                 OrElse Not SampleActivityRow.Item("Activity_ID").ToString().Equals(.Item("Activity_ID"))) Then
                     SampleActivityRow = relation.GetParentRow(e.Row)
-                    ' No parent activity means there is nothing to compare against. Only the date
-                    ' column's Custom15 is cleared here.
-                    If SampleActivityRow Is Nothing Then Me.RemoveError(e.Row, .Table.Columns(date_field), EddErrors.Custom15) : Return
+                    ' No parent activity means there is nothing to compare against. Custom15 is
+                    ' cleared from the date and time columns.
+                    If SampleActivityRow Is Nothing Then Me.RemoveError(e.Row, .Table.Columns(date_field), EddErrors.Custom15) : Me.RemoveError(e.Row, .Table.Columns(time_field), EddErrors.Custom15) : Return
                 End If
                 Dim ActivityDateTime As DateTime
                 Dim SampleDateTime As DateTime
