@@ -70,6 +70,8 @@ Partial Public Class ALLAFENHandler
                     strm.Read(byteData, 0, strm.Length)
                     eRow.Item("File_Content").Value = Convert.ToBase64String(byteData)
                 Catch ex As Exception
+                    ' A file that cannot be read is reported, not taken as read.
+                    Throw
                 Finally
                     strm.Close()
                 End Try
@@ -90,6 +92,8 @@ Partial Public Class ALLAFENHandler
                     strm.Read(byteData, 0, strm.Length)
                     eRow.Item("Result_File_Content").Value = Convert.ToBase64String(byteData)
                 Catch ex As Exception
+                    ' A file that cannot be read is reported, not taken as read.
+                    Throw
                 Finally
                     strm.Close()
                 End Try
@@ -426,8 +430,8 @@ Partial Public Class ALLAFENHandler
 
 	Public Function GetPublicLatitude(eddRow As DataRow) As String
 		If eddRow.IsNull("Public_Latitude") Then
-			' Latitude is used when no separate public latitude is given.
-			Return eddRow.Item("Latitude")
+			' Latitude is used when no separate public latitude is given; with neither, Nothing.
+			Return If(eddRow.IsNull("Latitude"), Nothing, eddRow.Item("Latitude"))
 		Else
 			Return eddRow.Item("Public_Latitude")
 		End If
