@@ -144,7 +144,7 @@ Partial Public Class ALLAFENHandler
                                 End If
                             End If
                     End Select
-
+                    If cmd IsNot Nothing Then cmd.Dispose()
 
                 End If
                 If foundInDatabase = False Then
