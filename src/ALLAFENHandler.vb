@@ -75,8 +75,8 @@ Partial Public Class ALLAFENHandler
     Public Sub New()
         MyBase.New()
 
-        limitTypes.Add("lower quantification limit")
-        limitTypes.Add("upper quantification limit")
+        limitTypes.Add("lower quantitation limit")
+        limitTypes.Add("upper quantitation limit")
         limitTypes.Add("method detection level (mdl)")
         limitTypes.Add("lower reporting limit")
         limitTypes.Add("upper reporting limit")
