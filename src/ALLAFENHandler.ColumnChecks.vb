@@ -15,33 +15,33 @@ Partial Public Class ALLAFENHandler
     Inherits EddCustomHandler
 
     ''' <summary>
-    ''' Site column changes are routed by ordinal. The quoted names record which column each ordinal
-    ''' is expected to be, and moving a column in the format sends its edits to the wrong checks.
+    ''' Site column changes are routed by ordinal, named by the ActivitySites_ layout. Moving a
+    ''' column in the format sends its edits to the wrong checks.
     ''' </summary>
     Private Sub CheckActivitySites(sender As Object, e As Data.DataColumnChangeEventArgs)
         Select Case e.Column.Ordinal
-            Case 1 '"Site_Establishment_Date"
+            Case ActivitySites_.Activity_ID
                 ERR62(e)
-            Case 4 '"Horizontal_Coordinate_Reference_System_Datum"
+            Case ActivitySites_.Lat_Lon_Method
                 ERR08(e)
                 ERR21(e)
                 ERR88(e)
-            Case 5 '"Lat_Lon_Datum"
+            Case ActivitySites_.Lat_Lon_Datum
                 ERR21(e)
                 ERR88(e)
-            Case 2, 3 '"Latitude", "Longitude"
+            Case ActivitySites_.Latitude, ActivitySites_.Longitude
                 ERR18(e)
                 ERR21(e)
                 ERR88(e)
-            Case 6 '"Source_Map_Scale_Numeric"
+            Case ActivitySites_.Source_Map_Scale_Numeric
                 ERR08(e)
-            Case 7, 8 '"Lat_Lon_Accuracy", "Lat_Lon_Accuracy_Unit"
+            Case ActivitySites_.Lat_Lon_Accuracy, ActivitySites_.Lat_Lon_Accuracy_Unit
                 ERR05(e, "Lat_Lon_Accuracy", "Lat_Lon_Accuracy_Unit")
                 ERR88(e)
-            Case 13, 14 '"Elevation_Accuracy", "Elevation_Accuracy_Unit"
+            Case ActivitySites_.Elevation_Accuracy, ActivitySites_.Elevation_Accuracy_Unit
                 ERR05(e, "Elevation_Accuracy", "Elevation_Accuracy_Unit")
                 ERR86(e)
-            Case 9, 10, 11, 12 '"Elevation", "Elevation_Unit", "Elevation_Method", "Elevation_Datum"
+            Case ActivitySites_.Elevation, ActivitySites_.Elevation_Unit, ActivitySites_.Elevation_Method, ActivitySites_.Elevation_Datum
                 ' ERR09 runs for all four elevation columns, so emptying Elevation also clears the
                 ' errors it placed on the other three.
                 ERR09(e)
@@ -55,14 +55,14 @@ Partial Public Class ALLAFENHandler
     ''' </summary>
     Private Sub CheckActMetric(sender As Object, e As Data.DataColumnChangeEventArgs)
         Select Case e.Column.Ordinal
-            Case 7 '"Data_Logger_Line"
+            Case Metrics_.Index_ID
                 ERR52(e)
-            Case 2 '"Activity_Metrics_Name"
+            Case Metrics_.Metric_ID
                 ERR06(e)
-            Case 3, 4 '"Metric_Value", "Metric_Value_Unit"
+            Case Metrics_.Metric_Value, Metrics_.Metric_Value_Unit
                 ' Value and unit are checked as a pair whichever of the two changes.
                 ERR05(e, "Metric_Value", "Metric_Value_Unit")
-            Case 8, 9, 10
+            Case Metrics_.File_Name_or_Resource_ID, Metrics_.Resource_Date, Metrics_.Resource_Title_Name
                 ERR58(e)
         End Select
     End Sub
@@ -83,93 +83,93 @@ Partial Public Class ALLAFENHandler
             ERR45(e)
         End If
         Select Case ord
-            Case 1 '"Lab_Name"
+            Case Results_.Activity_ID
                 ERR48(e)
                 ERR55(e)
                 ERR65(e)
                 ERR92(e)
-                ' A change to Lab_Name rechecks both date and time pairs.
+                ' A change to Activity_ID rechecks both date and time pairs.
                 ERR79(e, "Analysis_Start_Date", "Analysis_Start_Time", SampleTransectRelation)
                 ERR79(e, "Lab_Sample_Preparation_Start_Date", "Lab_Sample_Preparation_Start_Time", SampleTransectRelation)
-            Case 34 '  "Analysis_Start_Time"
+            Case Results_.Analysis_Start_Date
                 ERR79(e, e.Column.ColumnName, "Analysis_Start_Time", SampleTransectRelation) 'To bind time values from all fields
-            Case 35 '  "Analysis_Start_Date"
+            Case Results_.Analysis_Start_Time
                 ERR77(e)
                 ERR79(e, "Analysis_Start_Date", e.Column.ColumnName, SampleTransectRelation) 'To bind date values from all fields
-            Case 36 '  "Analysis_Start_Time_Zone"
+            Case Results_.Analysis_Start_Time_Zone
                 ERR77(e)
-            Case 47 '"Analytical_Method_ID"
+            Case Results_.Biological_Intent
                 ERR29(e)
                 ERR45(e)
                 ERR46(e)
                 ERR47(e)
                 ERR48(e)
                 ERR93(e)
-            Case 2 '"Activity_ID"
+            Case Results_.Characteristic_Name
                 ERR46(e)
                 ERR47(e)
                 ERR54(e)
                 ERR59(e)
                 ERR90(e)
                 ERR91(e)
-            Case 46 '"Result_Measure_Qualifier"
+            Case Results_.Data_Logger_Line_Name
                 ERR65(e)
-            Case 74, 75, 76, 77 '"Assemblage_Relative_Abundance_Measure", "Assemblage_Relative_Abundance_Measure_Unit", "Assemblage_Sampled_Name", "Assemblage_Sampled_Name_Context"
+            Case Results_.Frequency_Class_Descriptor_1, Results_.Frequency_Class_Bounds_Unit_1, Results_.Frequency_Class_Lower_Bound_1, Results_.Frequency_Class_Upper_Bound_1
                 ERR30(e)
                 ERR33(e)
-            Case 78, 79, 80, 81 '"Habitat_Name", "Habitat_Name_Context", "Habitat_Relative_Abundance_Measure", "Habitat_Relative_Abundance_Measure_Unit"
+            Case Results_.Frequency_Class_Descriptor_2, Results_.Frequency_Class_Bounds_Unit_2, Results_.Frequency_Class_Lower_Bound_2, Results_.Frequency_Class_Upper_Bound_2
                 ERR31(e)
                 ERR34(e)
-            Case 82, 83, 84, 85 '"Subject_Taxonomic_Name", "Biological_Individual_Identifier", "Subject_Taxonomic_Name_Context", "Biological_Group_Member_Identifier"
+            Case Results_.Frequency_Class_Descriptor_3, Results_.Frequency_Class_Bounds_Unit_3, Results_.Frequency_Class_Lower_Bound_3, Results_.Frequency_Class_Upper_Bound_3
                 ERR32(e)
                 ERR35(e)
-            Case 53 ' "Group_Summary_Count_or_Weight"
+            Case Results_.Group_Summary_Count_or_Weight_Unit
                 ERR05(e, "Group_Summary_Count_or_Weight", "Group_Summary_Count_or_Weight_Unit")
-            Case 52 '"Group_Summary_Count_or_Weight_Unit"
+            Case Results_.Group_Summary_Count_or_Weight
                 ERR05(e, "Group_Summary_Count_or_Weight", "Group_Summary_Count_or_Weight_Unit")
                 ERR29(e)
-            Case 41 ' "Lab_Sample_Preparation_Start_Time"
+            Case Results_.Lab_Sample_Preparation_Start_Date
                 ERR79(e, e.Column.ColumnName, "Lab_Sample_Preparation_Start_Time", SampleTransectRelation) 'To bind time values from all fields
-            Case 42 '"Lab_Sample_Preparation_Start_Date"
+            Case Results_.Lab_Sample_Preparation_Start_Time
                 ERR41(e)
                 ERR79(e, "Lab_Sample_Preparation_Start_Date", e.Column.ColumnName, SampleTransectRelation) 'To bind date values from all fields
-            Case 43 ' "Lab_Sample_Preparation_Start_Time_Zone"
+            Case Results_.Lab_Sample_Preparation_Start_Time_Zone
                 ERR41(e)
         End Select
 
         Select Case ord
-            Case 15 ' "Result_Value_Type"
+            Case Results_.Limit_Comment
                 ERR68(e)
-            Case 12 ' "Result_Text"
+            Case Results_.Method_Detection_Limit
                 ERR68(e)
                 ERR69(e)
                 ERR73(e)
                 ERR81(e)
                 ERR82(e)
                 ERR89(e)
-            Case 13 ' "Result_Numeric"
+            Case Results_.Lower_Quantification_Limit
                 ERR68(e)
                 ERR71(e)
                 ERR75(e)
                 ERR81(e)
                 ERR82(e)
                 ERR89(e)
-            Case 14 ' "Result_Text_Boolean"
+            Case Results_.Upper_Quantification_Limit
                 ERR68(e)
                 ERR70(e)
                 ERR74(e)
                 ERR81(e)
                 ERR82(e)
                 ERR89(e)
-            Case 66, 67, 68 ' "Result_Weight", "Result_Weight_Unit", "Result_Weight_Basis_Text"
+            Case Results_.File_Name_or_Resource_ID, Results_.Resource_Date, Results_.Resource_Title_Name
                 ERR58(e)
         End Select
 
         Select Case ord
-            Case 30 '"Method_Speciation_Name"
+            Case Results_.Analytical_Method_ID
                 ERR55(e)
                 ERR90(e)
-            Case 5 '"Characteristic_Name"
+            Case Results_.Result_Detection_Condition
                 ERR22(e)
                 ERR69(e)
                 ERR70(e)
@@ -178,15 +178,15 @@ Partial Public Class ALLAFENHandler
                 ERR74(e)
                 ERR75(e)
                 ERR89(e)
-            Case 27, 28 ' Result_Depth_Height_Measure*
+            Case Results_.Result_Depth_Height_Measure, Results_.Result_Depth_Height_Measure_Unit
                 ERR05(e, "Result_Depth_Height_Measure", "Result_Depth_Height_Measure_Unit")
-            Case 8 ' "Result_Unit"
+            Case Results_.Result_Qualifier
                 resultChecker.VerifyQualifiers(e)
                 ERR82(e)
-            Case 7, 10 ' "Accounted_For_Percent"
+            Case Results_.Result_Unit, Results_.Result_Type
                 ERR24(e)
                 ERR89(e)
-            Case 6 ' "Result_Text_Choice_List"
+            Case Results_.Result_Text
                 ERR22(e)
                 ERR24(e)
                 ERR54(e)
@@ -194,16 +194,16 @@ Partial Public Class ALLAFENHandler
                 ERR70(e)
                 ERR71(e)
                 ERR82(e)
-            Case 4 '"Result_Detection_Condition"
-                ERR64(e) 'Shows an error if Result_Detection_Condition is "Detected and Quantified" and Characteristic_Name is present in the rt_lookup table with restriction_code entries
-                ERR59(e) 'Shows an error if  Result_Detection_Condition is not null and Characteristic_Name is not in the rt_Lookup table
-            Case 51 ' Analysis_Prep_Name
+            Case Results_.Filtered_Fraction
+                ERR64(e)
+                ERR59(e)
+            Case Results_.Tissue_Anatomy
                 ERR48(e)
-            Case 3 ' Activity_Name
+            Case Results_.Method_Speciation
                 ERR91(e)
-            Case 49
+            Case Results_.Subject_Taxon
                 ERR92(e)
-            Case 48 '"Analytical_Method_Name"
+            Case Results_.Biological_Individual_ID
                 ERR93(e)
         End Select
     End Sub
@@ -325,11 +325,11 @@ Partial Public Class ALLAFENHandler
     End Sub
 
     ''' <summary>
-    ''' Only ordinals 0, 3 and 4 of this table trigger ERR63.
+    ''' Only Org_Code, Place_Type and Place_Code trigger ERR63.
     ''' </summary>
     Private Sub CheckFiles(sender As Object, e As DataColumnChangeEventArgs)
         Select Case e.Column.Ordinal
-            Case 0, 3, 4            'Project_ID, Sampling_Agency_Name, Sampling_Agency_Organization_Identifier
+            Case Files_.Org_Code, Files_.Place_Type, Files_.Place_Code
                 ERR63(e)
         End Select
     End Sub
@@ -483,22 +483,21 @@ Partial Public Class ALLAFENHandler
     End Sub
 
     Private Sub ERR07(e As DataColumnChangeEventArgs)
-        '        The following error is evoked if there is an entry in the UTM_ZONE or UTM_ZONE_DESIGNATOR field but not both.
+        '        The following error is evoked if there is an entry in the Alternate_Location_ID or Alternate_Location_ID_Context field but not both.
 
         With e.Row
-            ' The pair is addressed by position, so the table must keep these two fields at
-            ' ordinals 18 and 19.
-            If .IsNull(18) AndAlso Not .IsNull(19) Then
-                AddError(e.Row, e.Row.Table.Columns(18), EddErrors.ValueRequired)
+            ' The pair is addressed by position, as the Locations_ layout numbers it.
+            If .IsNull(Locations_.Alternate_Location_ID) AndAlso Not .IsNull(Locations_.Alternate_Location_ID_Context) Then
+                AddError(e.Row, e.Row.Table.Columns(Locations_.Alternate_Location_ID), EddErrors.ValueRequired)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns(18), EddErrors.ValueRequired)
+                RemoveError(e.Row, e.Row.Table.Columns(Locations_.Alternate_Location_ID), EddErrors.ValueRequired)
             End If
 
 
-            If .IsNull(19) AndAlso Not .IsNull(18) Then
-                AddError(e.Row, e.Row.Table.Columns(19), EddErrors.ValueRequired)
+            If .IsNull(Locations_.Alternate_Location_ID_Context) AndAlso Not .IsNull(Locations_.Alternate_Location_ID) Then
+                AddError(e.Row, e.Row.Table.Columns(Locations_.Alternate_Location_ID_Context), EddErrors.ValueRequired)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns(19), EddErrors.ValueRequired)
+                RemoveError(e.Row, e.Row.Table.Columns(Locations_.Alternate_Location_ID_Context), EddErrors.ValueRequired)
             End If
         End With
     End Sub

@@ -96,97 +96,92 @@ Partial Public Class ALLAFENHandler
     Private Sub ERR29(ByVal e As DataColumnChangeEventArgs)
         With e.Row
             'Reporting_Level required if Lab_Sample_Prep equals "GROUP SUMMARY"
-            If .Item(47).ToString().ToUpper = "GROUP SUMMARY" AndAlso .IsNull(52) Then
-                Me.AddError(e.Row, e.Row.Table.Columns(52), EddErrors.Required)
+            If .Item(Results_.Biological_Intent).ToString().ToUpper = "GROUP SUMMARY" AndAlso .IsNull(Results_.Group_Summary_Count_or_Weight) Then
+                Me.AddError(e.Row, e.Row.Table.Columns(Results_.Group_Summary_Count_or_Weight), EddErrors.Required)
             Else
-                Me.RemoveError(e.Row, e.Row.Table.Columns(52), EddErrors.Required)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Group_Summary_Count_or_Weight), EddErrors.Required)
             End If
         End With
     End Sub
 
     ''' <summary>
-    ''' Acts when column 74 is populated. With it null, Custom6 is cleared from 75 to 77.
+    ''' Acts when Frequency_Class_Descriptor_1 is populated. With it null, Custom6 is cleared from
+    ''' its unit and bounds.
     ''' </summary>
     Private Sub ERR30(ByVal e As DataColumnChangeEventArgs)
         With e.Row
             'Frequency_Class_Lower_Bound_1, Frequency_Class_Upper_Bound_1 and Frequency_Class_Bounds_Unit_1 required 
             'if Result_Characteristic_Type equals "MEASURED CHARACTERISTIC" and Frequency_Class_Descriptor_1 is populated
-            If Not .IsNull(74) Then
+            If Not .IsNull(Results_.Frequency_Class_Descriptor_1) Then
                 ' The bounds and unit are required only when GetFrequencyType yields "MEASURED
                 ' CHARACTERISTIC". Any other type clears Custom6 on all three columns.
                 If Me.GetFrequencyType(e.Row, "Frequency_Class_Descriptor_1").ToString().ToUpper = "MEASURED CHARACTERISTIC" Then
 
-                    'Frequency_Class_Lower_Bound_1
-                    If .IsNull(75) Then
-                        Me.AddError(e.Row, e.Row.Table.Columns(75), EddErrors.Custom6)
+                    If .IsNull(Results_.Frequency_Class_Bounds_Unit_1) Then
+                        Me.AddError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Bounds_Unit_1), EddErrors.Custom6)
                     Else
-                        Me.RemoveError(e.Row, e.Row.Table.Columns(75), EddErrors.Custom6)
+                        Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Bounds_Unit_1), EddErrors.Custom6)
                     End If
 
-                    'Frequency_Class_Upper_Bound_1
-                    If .IsNull(76) Then
-                        Me.AddError(e.Row, e.Row.Table.Columns(76), EddErrors.Custom6)
+                    If .IsNull(Results_.Frequency_Class_Lower_Bound_1) Then
+                        Me.AddError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Lower_Bound_1), EddErrors.Custom6)
                     Else
-                        Me.RemoveError(e.Row, e.Row.Table.Columns(76), EddErrors.Custom6)
+                        Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Lower_Bound_1), EddErrors.Custom6)
                     End If
 
-                    'Frequency_Class_Bounds_Unit_1
-                    If .IsNull(77) Then
-                        Me.AddError(e.Row, e.Row.Table.Columns(77), EddErrors.Custom6)
+                    If .IsNull(Results_.Frequency_Class_Upper_Bound_1) Then
+                        Me.AddError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Upper_Bound_1), EddErrors.Custom6)
                     Else
-                        Me.RemoveError(e.Row, e.Row.Table.Columns(77), EddErrors.Custom6)
+                        Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Upper_Bound_1), EddErrors.Custom6)
                     End If
 
 
                 Else
-                    Me.RemoveError(e.Row, e.Row.Table.Columns(75), EddErrors.Custom6)
-                    Me.RemoveError(e.Row, e.Row.Table.Columns(76), EddErrors.Custom6)
-                    Me.RemoveError(e.Row, e.Row.Table.Columns(77), EddErrors.Custom6)
+                    Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Bounds_Unit_1), EddErrors.Custom6)
+                    Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Lower_Bound_1), EddErrors.Custom6)
+                    Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Upper_Bound_1), EddErrors.Custom6)
                 End If
             Else
-                Me.RemoveError(e.Row, e.Row.Table.Columns(75), EddErrors.Custom6)
-                Me.RemoveError(e.Row, e.Row.Table.Columns(76), EddErrors.Custom6)
-                Me.RemoveError(e.Row, e.Row.Table.Columns(77), EddErrors.Custom6)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Bounds_Unit_1), EddErrors.Custom6)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Lower_Bound_1), EddErrors.Custom6)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Upper_Bound_1), EddErrors.Custom6)
             End If
 
         End With
     End Sub
     ''' <summary>
-    ''' Same rule as ERR30 for the second frequency class, at ordinals 78 to 81.
+    ''' Same rule as ERR30 for the second frequency class.
     ''' </summary>
     Private Sub ERR31(ByVal e As DataColumnChangeEventArgs)
         With e.Row
             'Frequency_Class_Lower_Bound_2, Frequency_Class_Upper_Bound_2 and Frequency_Class_Bounds_Unit_2 required if
             'Result_Characteristic_Type equals "MEASURED CHARACTERISTIC" and Frequency_Class_Descriptor_2 is populated
-            If Not .IsNull(78) Then
+            If Not .IsNull(Results_.Frequency_Class_Descriptor_2) Then
                 If Me.GetFrequencyType(e.Row, "Frequency_Class_Descriptor_2").ToString().ToUpper = "MEASURED CHARACTERISTIC" Then
-                    'Frequency_Class_Lower_Bound_2
-                    If .IsNull(79) Then
-                        Me.AddError(e.Row, e.Row.Table.Columns(79), EddErrors.Custom6)
+                    If .IsNull(Results_.Frequency_Class_Bounds_Unit_2) Then
+                        Me.AddError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Bounds_Unit_2), EddErrors.Custom6)
                     Else
-                        Me.RemoveError(e.Row, e.Row.Table.Columns(79), EddErrors.Custom6)
+                        Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Bounds_Unit_2), EddErrors.Custom6)
                     End If
-                    'Frequency_Class_Upper_Bound_2
-                    If .IsNull(80) Then
-                        Me.AddError(e.Row, e.Row.Table.Columns(80), EddErrors.Custom6)
+                    If .IsNull(Results_.Frequency_Class_Lower_Bound_2) Then
+                        Me.AddError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Lower_Bound_2), EddErrors.Custom6)
                     Else
-                        Me.RemoveError(e.Row, e.Row.Table.Columns(80), EddErrors.Custom6)
+                        Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Lower_Bound_2), EddErrors.Custom6)
                     End If
-                    'Frequency_Class_Bounds_Unit_2
-                    If .IsNull(81) Then
-                        Me.AddError(e.Row, e.Row.Table.Columns(81), EddErrors.Custom6)
+                    If .IsNull(Results_.Frequency_Class_Upper_Bound_2) Then
+                        Me.AddError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Upper_Bound_2), EddErrors.Custom6)
                     Else
-                        Me.RemoveError(e.Row, e.Row.Table.Columns(81), EddErrors.Custom6)
+                        Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Upper_Bound_2), EddErrors.Custom6)
                     End If
                 Else
-                    Me.RemoveError(e.Row, e.Row.Table.Columns(79), EddErrors.Custom6)
-                    Me.RemoveError(e.Row, e.Row.Table.Columns(80), EddErrors.Custom6)
-                    Me.RemoveError(e.Row, e.Row.Table.Columns(81), EddErrors.Custom6)
+                    Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Bounds_Unit_2), EddErrors.Custom6)
+                    Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Lower_Bound_2), EddErrors.Custom6)
+                    Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Upper_Bound_2), EddErrors.Custom6)
                 End If
             Else
-                Me.RemoveError(e.Row, e.Row.Table.Columns(79), EddErrors.Custom6)
-                Me.RemoveError(e.Row, e.Row.Table.Columns(80), EddErrors.Custom6)
-                Me.RemoveError(e.Row, e.Row.Table.Columns(81), EddErrors.Custom6)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Bounds_Unit_2), EddErrors.Custom6)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Lower_Bound_2), EddErrors.Custom6)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Upper_Bound_2), EddErrors.Custom6)
             End If
 
 
@@ -194,41 +189,38 @@ Partial Public Class ALLAFENHandler
     End Sub
 
     ''' <summary>
-    ''' Same rule as ERR30 for the third frequency class, at ordinals 82 to 85.
+    ''' Same rule as ERR30 for the third frequency class.
     ''' </summary>
     Private Sub ERR32(ByVal e As DataColumnChangeEventArgs)
         With e.Row
             'Frequency_Class_Lower_Bound_3, Frequency_Class_Upper_Bound_3 and Frequency_Class_Bounds_Unit_3 required if
             'Result_Characteristic_Type equals "MEASURED CHARACTERISTIC" and Frequency_Class_Descriptor_3 is populated
-            If Not .IsNull(82) Then
+            If Not .IsNull(Results_.Frequency_Class_Descriptor_3) Then
                 If Me.GetFrequencyType(e.Row, "Frequency_Class_Descriptor_3").ToString().ToUpper = "MEASURED CHARACTERISTIC" Then
-                    'Frequency_Class_Lower_Bound_3
-                    If .IsNull(83) Then
-                        Me.AddError(e.Row, e.Row.Table.Columns(83), EddErrors.Custom6)
+                    If .IsNull(Results_.Frequency_Class_Bounds_Unit_3) Then
+                        Me.AddError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Bounds_Unit_3), EddErrors.Custom6)
                     Else
-                        Me.RemoveError(e.Row, e.Row.Table.Columns(83), EddErrors.Custom6)
+                        Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Bounds_Unit_3), EddErrors.Custom6)
                     End If
-                    'Frequency_Class_Upper_Bound_3
-                    If .IsNull(84) Then
-                        Me.AddError(e.Row, e.Row.Table.Columns(84), EddErrors.Custom6)
+                    If .IsNull(Results_.Frequency_Class_Lower_Bound_3) Then
+                        Me.AddError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Lower_Bound_3), EddErrors.Custom6)
                     Else
-                        Me.RemoveError(e.Row, e.Row.Table.Columns(84), EddErrors.Custom6)
+                        Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Lower_Bound_3), EddErrors.Custom6)
                     End If
-                    'Frequency_Class_Bounds_Unit_3
-                    If .IsNull(85) Then
-                        Me.AddError(e.Row, e.Row.Table.Columns(85), EddErrors.Custom6)
+                    If .IsNull(Results_.Frequency_Class_Upper_Bound_3) Then
+                        Me.AddError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Upper_Bound_3), EddErrors.Custom6)
                     Else
-                        Me.RemoveError(e.Row, e.Row.Table.Columns(85), EddErrors.Custom6)
+                        Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Upper_Bound_3), EddErrors.Custom6)
                     End If
                 Else
-                    Me.RemoveError(e.Row, e.Row.Table.Columns(83), EddErrors.Custom6)
-                    Me.RemoveError(e.Row, e.Row.Table.Columns(84), EddErrors.Custom6)
-                    Me.RemoveError(e.Row, e.Row.Table.Columns(85), EddErrors.Custom6)
+                    Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Bounds_Unit_3), EddErrors.Custom6)
+                    Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Lower_Bound_3), EddErrors.Custom6)
+                    Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Upper_Bound_3), EddErrors.Custom6)
                 End If
             Else
-                Me.RemoveError(e.Row, e.Row.Table.Columns(83), EddErrors.Custom6)
-                Me.RemoveError(e.Row, e.Row.Table.Columns(84), EddErrors.Custom6)
-                Me.RemoveError(e.Row, e.Row.Table.Columns(85), EddErrors.Custom6)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Bounds_Unit_3), EddErrors.Custom6)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Lower_Bound_3), EddErrors.Custom6)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Frequency_Class_Upper_Bound_3), EddErrors.Custom6)
             End If
 
         End With
@@ -613,16 +605,16 @@ Partial Public Class ALLAFENHandler
         End With
     End Sub
     ''' <summary>
-    ''' Columns 47 and 2 are addressed by ordinal. Custom8 is raised when column 47 is "FREQUENCY
-    ''' CLASS" and column 2 is anything other than "COUNT", case-insensitive.
+    ''' Columns are addressed by ordinal. Custom8 is raised when Biological_Intent is "FREQUENCY
+    ''' CLASS" and Characteristic_Name is anything other than "COUNT", case-insensitive.
     ''' </summary>
     Private Sub ERR46(ByVal e As DataColumnChangeEventArgs)
         With e.Row
             'Result_Measure Required if Result_Characteristic_Type equals "Frequency class" and Result_Measure_Unit equals "COUNT"
-            If .Item(47).ToString.ToUpper = "FREQUENCY CLASS" AndAlso .Item(2).ToString.ToUpper <> "COUNT" Then
-                Me.AddError(e.Row, e.Row.Table.Columns(2), EddErrors.Custom8)
+            If .Item(Results_.Biological_Intent).ToString.ToUpper = "FREQUENCY CLASS" AndAlso .Item(Results_.Characteristic_Name).ToString.ToUpper <> "COUNT" Then
+                Me.AddError(e.Row, e.Row.Table.Columns(Results_.Characteristic_Name), EddErrors.Custom8)
             Else
-                Me.RemoveError(e.Row, e.Row.Table.Columns(2), EddErrors.Custom8)
+                Me.RemoveError(e.Row, e.Row.Table.Columns(Results_.Characteristic_Name), EddErrors.Custom8)
             End If
         End With
     End Sub

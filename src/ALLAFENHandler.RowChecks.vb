@@ -230,10 +230,10 @@ Partial Public Class ALLAFENHandler
         If skipErr69 = True Then Exit Sub
         Dim result = r.Item("Result_Text").ToString
         Dim tmpNum As Double
-        ' Result_Text of the form "<number" is shorthand for a non-detect. Rows whose third column
-        ' contains "CHOICE LIST", in any case, are excluded, so this depends on column order. Text
-        ' such as "<abc" fails to parse and only clears the errors.
-        If result.StartsWith("<") AndAlso Double.TryParse(result.Substring(1).Trim, tmpNum) AndAlso InStr(r.Item(2).ToString.ToUpper, "CHOICE LIST") = 0 Then
+        ' Result_Text of the form "<number" is shorthand for a non-detect. Rows whose
+        ' Characteristic_Name contains "CHOICE LIST", in any case, are excluded. Text such as
+        ' "<abc" fails to parse and only clears the errors.
+        If result.StartsWith("<") AndAlso Double.TryParse(result.Substring(1).Trim, tmpNum) AndAlso InStr(r.Item(Results_.Characteristic_Name).ToString.ToUpper, "CHOICE LIST") = 0 Then
             Dim hasFault As Boolean = False
             If Not r.IsNull("Result_Detection_Condition") AndAlso r.Item("Result_Detection_Condition").ToString.ToLower <> "not detected" Then
                 hasFault = True
@@ -275,7 +275,7 @@ Partial Public Class ALLAFENHandler
         Dim tmpNum As Double
         ' This is the ">" form of the same rule. A value such as ">100" maps to "Present Above
         ' Quantification Limit" and Upper_Quantification_Limit "100".
-        If result.StartsWith(">") AndAlso Double.TryParse(result.Substring(1).Trim, tmpNum) AndAlso InStr(r.Item(2).ToString.ToUpper, "CHOICE LIST") = 0 Then
+        If result.StartsWith(">") AndAlso Double.TryParse(result.Substring(1).Trim, tmpNum) AndAlso InStr(r.Item(Results_.Characteristic_Name).ToString.ToUpper, "CHOICE LIST") = 0 Then
             Dim hasFault As Boolean = False
             If Not r.IsNull("Result_Detection_Condition") AndAlso r.Item("Result_Detection_Condition").ToString.ToLower <> "present above quantification limit" Then
                 hasFault = True
@@ -311,7 +311,7 @@ Partial Public Class ALLAFENHandler
         Dim tmpNum As Double
         ' This is the "^" form of the same rule. A value such as "^2" maps to "Present Below
         ' Quantification Limit" and Lower_Quantification_Limit "2".
-        If result.StartsWith("^") AndAlso Double.TryParse(result.Substring(1).Trim, tmpNum) AndAlso InStr(r.Item(2).ToString.ToUpper, "CHOICE LIST") = 0 Then
+        If result.StartsWith("^") AndAlso Double.TryParse(result.Substring(1).Trim, tmpNum) AndAlso InStr(r.Item(Results_.Characteristic_Name).ToString.ToUpper, "CHOICE LIST") = 0 Then
             Dim hasFault As Boolean = False
             If Not r.IsNull("Result_Detection_Condition") AndAlso r.Item("Result_Detection_Condition").ToString.ToLower <> "present below quantification limit" Then
                 hasFault = True
@@ -602,13 +602,12 @@ Partial Public Class ALLAFENHandler
     End Function
 
     ''' <summary>
-    ''' Ordinals 48 to 65 and 74 to 85 inclusive count as biological; the first three ranges join
-    ''' into one unbroken span. Ordinals 66 to 73 do not count, so any change to column order
-    ''' changes this result.
+    ''' The columns from Biological_Individual_ID to Functional_Feeding_Group_3 and the three
+    ''' frequency classes count as biological. The resource columns between them do not.
     ''' </summary>
     Private Function IsBiologicalResult(ByVal columnOrdinal As Integer) As Boolean
         Select Case columnOrdinal
-            Case 48 To 53, 54 To 58, 59 To 65, 74 To 85
+            Case Results_.Biological_Individual_ID To Results_.Functional_Feeding_Group_3, Results_.Frequency_Class_Descriptor_1 To Results_.Frequency_Class_Upper_Bound_3
                 Return True
             Case Else
                 Return False

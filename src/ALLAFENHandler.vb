@@ -495,33 +495,33 @@ Partial Public Class ALLAFENHandler
         ' Checks are chosen by column ordinal, not name. Inserting, removing or reordering columns
         ' in the Locations definition silently changes which checks run for which field.
         Select Case e.Column.Ordinal
-            Case 1, 2
+            Case Locations_.Park_Code, Locations_.Location_ID
                 ERR72(e)
-            Case 18, 19
+            Case Locations_.Alternate_Location_ID, Locations_.Alternate_Location_ID_Context
                 ERR07(e)
-            Case 7, 9
+            Case Locations_.Lat_Lon_Method, Locations_.Source_Map_Scale_Numeric
                 ERR08(e)
-            Case 20, 21, 22, 23
+            Case Locations_.Elevation, Locations_.Elevation_Unit, Locations_.Elevation_Method, Locations_.Elevation_Datum
                 ERR09(e)
                 ERR86(e)
-            Case 27, 28
+            Case Locations_.State_Code, Locations_.County_Code
                 ERR04(e)
                 ERR53(e)
-            Case 36, 37, 38
+            Case Locations_.Well_Type, Locations_.Aquifer_Name, Locations_.Formation_Type
                 ERR10(e)
-            Case 39, 40
+            Case Locations_.Well_Hole_Depth, Locations_.Well_Hole_Depth_Unit
                 ERR05(e, "Well_Hole_Depth", "Well_Hole_Depth_Unit")
-            Case 31, 32
+            Case Locations_.Contributing_Area, Locations_.Contributing_Area_Unit
                 ERR05(e, "Contributing_Area", "Contributing_Area_Unit")
-            Case 29, 30
+            Case Locations_.Drainage_Area, Locations_.Drainage_Area_Unit
                 ERR05(e, "Drainage_Area", "Drainage_Area_Unit")
-            Case 10, 11
+            Case Locations_.Lat_Lon_Accuracy, Locations_.Lat_Lon_Accuracy_Unit
                 ERR05(e, "Lat_Lon_Accuracy", "Lat_Lon_Accuracy_Unit")
                 ERR87(e)
-            Case 24, 25
+            Case Locations_.Elevation_Accuracy, Locations_.Elevation_Accuracy_Unit
                 ERR05(e, "Elevation_Accuracy", "Elevation_Accuracy_Unit")
                 ERR86(e)
-            Case 5, 6
+            Case Locations_.Latitude, Locations_.Longitude
                 ERR87(e)
         End Select
     End Sub
@@ -530,11 +530,11 @@ Partial Public Class ALLAFENHandler
         ' Checks are chosen by column ordinal, so the Indices column order in the format
         ' definition must stay as these cases expect.
         Select Case e.Column.Ordinal
-            Case 1
+            Case Indices_.Project_ID
                 ERR67(e)
-            Case 2
+            Case Indices_.Location_ID
                 ERR60(e)
-            Case 9, 10, 11
+            Case Indices_.File_Name_or_Resource_ID, Indices_.Resource_Date, Indices_.Resource_Title_Name
                 ERR58(e)
         End Select
     End Sub
@@ -544,85 +544,85 @@ Partial Public Class ALLAFENHandler
         ' a column in the Activities definition shifts all of them. Each ERR05 call names its
         ' value column and its unit column as a pair.
         Select Case e.Column.Ordinal
-            Case 33, 34
+            Case Activities_.Container_Size, Activities_.Container_Size_Unit
                 ERR05(e, "Container_Size", "Container_Size_Unit")
-            Case 17, 18
+            Case Activities_.Activity_Upper_Depth, Activities_.Activity_Lower_Depth
                 ERR02(e)
                 ERR50(e)
                 ERR51(e)
                 ERR85(e)
-            Case 15
+            Case Activities_.Activity_Depth
                 ERR02(e)
                 ERR85(e)
-            Case 16
+            Case Activities_.Activity_Depth_Unit
                 ERR85(e)
-            Case 8
+            Case Activities_.Activity_Start_Date
                 ERR83(e)
                 ' This pairs the changed column with Activity_Start_Time and checks it against the
                 ' results related through SampleTransectRelation.
                 ERR79(e, e.Column.ColumnName, "Activity_Start_Time", SampleTransectRelation)
-            Case 11
+            Case Activities_.Activity_End_Date
                 ERR83(e)
                 ERR79(e, e.Column.ColumnName, "Activity_End_Time", SampleTransectRelation)
-            Case 9
+            Case Activities_.Activity_Start_Time
                 ERR83(e)
                 ERR76(e)
-            Case 10
+            Case Activities_.Activity_Start_Time_Zone
                 ERR84(e)
                 ERR76(e)
-            Case 12
+            Case Activities_.Activity_End_Time
                 ERR83(e)
                 ERR61(e)
-            Case 13
+            Case Activities_.Activity_End_Time_Zone
                 ERR84(e)
                 ERR61(e)
-            Case 3
+            Case Activities_.Activity_ID
                 ERR48(e)
-            Case 5
+            Case Activities_.Medium
                 ERR19(e)
                 ERR48(e)
-            Case 6
+            Case Activities_.Medium_Subdivision
                 ERR64(e)
-            Case 4
+            Case Activities_.Activity_Type
                 ERR51(e)
                 ERR56(e)
                 ERR20(e)
-            Case 7
+            Case Activities_.Assemblage_Sampled_Name
                 ERR19(e)
-            Case 56, 57
+            Case Activities_.Boat_Speed, Activities_.Boat_Speed_Unit
                 ERR05(e, "Boat_Speed", "Boat_Speed_Unit")
                 ERR25(e)
-            Case 36, 37
+            Case Activities_.Chemical_Preservative, Activities_.Thermal_Preservative
                 ERR17(e)
-            Case 42, 43
+            Case Activities_.Collection_Duration, Activities_.Collection_Duration_Unit
                 ERR05(e, "Collection_Duration", "Collection_Duration_Unit")
-            Case 58, 59
+            Case Activities_.Current_Speed, Activities_.Current_Speed_Unit
                 ERR05(e, "Current_Speed", "Current_Speed_Unit")
-            Case 2
+            Case Activities_.Location_ID
                 ERR56(e)
                 ERR60(e)
-            Case 52, 53, 54, 55
+            Case Activities_.Net_Surface_Area, Activities_.Net_Surface_Area_Unit, Activities_.Net_Mesh_Size, Activities_.Net_Mesh_Size_Unit
                 ERR23(e)
-            Case 51
+            Case Activities_.Net_Type
                 ERR23(e)
                 ERR03(e)
-            Case 1
+            Case Activities_.Project_ID
                 ERR67(e)
-            Case 46, 47
+            Case Activities_.Reach_Length, Activities_.Reach_Length_Unit
                 ERR05(e, "Reach_Length", "Reach_Length_Unit")
-            Case 48, 49
+            Case Activities_.Reach_Width, Activities_.Reach_Width_Unit
                 ERR05(e, "Reach_Width", "Reach_Width_Unit")
-            Case 61, 62
+            Case Activities_.Collection_Effort, Activities_.Collection_Effort_Gear_Type
                 ERR05(e, "Collection_Effort", "Collection_Effort_Gear_Type")
-            Case 28
+            Case Activities_.Collection_Equipment_Name
                 ERR28(e)
                 ERR03(e)
-            Case 27
+            Case Activities_.Collection_Method_ID
                 ERR28(e)
                 ERR20(e)
-            Case 31, 32, 38
+            Case Activities_.Container_Type, Activities_.Container_Color, Activities_.Transport_Storage_Description
                 ERR16(e)
-            Case 35
+            Case Activities_.Preparation_Method_ID
                 ERR16(e)
         End Select
     End Sub
