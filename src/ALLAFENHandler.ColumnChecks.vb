@@ -379,12 +379,12 @@ Partial Public Class ALLAFENHandler
                 Dim rt_equipment_type_check As Data.DataTable = FormatDefinition.package.Tables("rt_equipment_type")
 
                 If rt_equipment_type_check.Select(String.Format("equipment_type='{0}' and equipment_type_desc='{1}'", .Item("Collection_Equipment_Name").ToString().Replace("'", "''"), .Item("Net_Type").ToString().Replace("'", "''"))).Length = 0 Then
-                    AddError(e.Row, e.Row.Table.Columns("Collection_Equipment_Name"), CType(21, EddErrors))
+                    AddError(e.Row, e.Row.Table.Columns("Collection_Equipment_Name"), EddErrors.ERR21)
                 Else
-                    RemoveError(e.Row, e.Row.Table.Columns("Collection_Equipment_Name"), CType(21, EddErrors))
+                    RemoveError(e.Row, e.Row.Table.Columns("Collection_Equipment_Name"), EddErrors.ERR21)
                 End If
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("Collection_Equipment_Name"), CType(21, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("Collection_Equipment_Name"), EddErrors.ERR21)
             End If
         End With
     End Sub
@@ -439,21 +439,21 @@ Partial Public Class ALLAFENHandler
 
                 If .IsNull("Activity_Depth") AndAlso Not .IsNull("Activity_Lower_Depth") AndAlso Not .IsNull("Activity_Upper_Depth") Then
 
-                    RemoveError(e.Row, e.Row.Table.Columns("Activity_Depth"), CType(121, EddErrors))
-                    RemoveError(e.Row, e.Row.Table.Columns("Activity_Upper_Depth"), CType(121, EddErrors))
-                    RemoveError(e.Row, e.Row.Table.Columns("Activity_Lower_Depth"), CType(121, EddErrors))
+                    RemoveError(e.Row, e.Row.Table.Columns("Activity_Depth"), EddErrors.ERR121)
+                    RemoveError(e.Row, e.Row.Table.Columns("Activity_Upper_Depth"), EddErrors.ERR121)
+                    RemoveError(e.Row, e.Row.Table.Columns("Activity_Lower_Depth"), EddErrors.ERR121)
 
                 ElseIf Not .IsNull("Activity_Depth") AndAlso .IsNull("Activity_Upper_Depth") AndAlso .IsNull("Activity_Lower_Depth") Then
 
-                    RemoveError(e.Row, e.Row.Table.Columns("Activity_Depth"), CType(121, EddErrors))
-                    RemoveError(e.Row, e.Row.Table.Columns("Activity_Upper_Depth"), CType(121, EddErrors))
-                    RemoveError(e.Row, e.Row.Table.Columns("Activity_Lower_Depth"), CType(121, EddErrors))
+                    RemoveError(e.Row, e.Row.Table.Columns("Activity_Depth"), EddErrors.ERR121)
+                    RemoveError(e.Row, e.Row.Table.Columns("Activity_Upper_Depth"), EddErrors.ERR121)
+                    RemoveError(e.Row, e.Row.Table.Columns("Activity_Lower_Depth"), EddErrors.ERR121)
 
                 Else
 
-                    AddError(e.Row, e.Row.Table.Columns("Activity_Depth"), CType(121, EddErrors))
-                    AddError(e.Row, e.Row.Table.Columns("Activity_Upper_Depth"), CType(121, EddErrors))
-                    AddError(e.Row, e.Row.Table.Columns("Activity_Lower_Depth"), CType(121, EddErrors))
+                    AddError(e.Row, e.Row.Table.Columns("Activity_Depth"), EddErrors.ERR121)
+                    AddError(e.Row, e.Row.Table.Columns("Activity_Upper_Depth"), EddErrors.ERR121)
+                    AddError(e.Row, e.Row.Table.Columns("Activity_Lower_Depth"), EddErrors.ERR121)
 
                 End If
 
@@ -510,9 +510,9 @@ Partial Public Class ALLAFENHandler
             ' Lat_Lon_Method is compared upper-cased, so any casing of the text matches. A null
             ' method reads as an empty string and never triggers the error.
             If (.IsNull("Source_Map_Scale_Numeric")) AndAlso .Item("Lat_Lon_Method").ToString.ToUpper = "INTERPOLATION MAP" Then
-                AddError(e.Row, e.Row.Table.Columns("Source_Map_Scale_Numeric"), CType(6, EddErrors))
+                AddError(e.Row, e.Row.Table.Columns("Source_Map_Scale_Numeric"), EddErrors.ERR06)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("Source_Map_Scale_Numeric"), CType(6, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("Source_Map_Scale_Numeric"), EddErrors.ERR06)
             End If
         End With
     End Sub
@@ -631,15 +631,15 @@ Partial Public Class ALLAFENHandler
                 ' flagged, and filling one clears both.
                 If .IsNull("Chemical_Preservative") AndAlso _
                     .IsNull("Thermal_Preservative") Then
-                    AddError(e.Row, e.Row.Table.Columns("Chemical_Preservative"), CType(5, EddErrors))
-                    AddError(e.Row, e.Row.Table.Columns("Thermal_Preservative"), CType(5, EddErrors))
+                    AddError(e.Row, e.Row.Table.Columns("Chemical_Preservative"), EddErrors.ERR05)
+                    AddError(e.Row, e.Row.Table.Columns("Thermal_Preservative"), EddErrors.ERR05)
                 Else
-                    RemoveError(e.Row, e.Row.Table.Columns("Chemical_Preservative"), CType(5, EddErrors))
-                    RemoveError(e.Row, e.Row.Table.Columns("Thermal_Preservative"), CType(5, EddErrors))
+                    RemoveError(e.Row, e.Row.Table.Columns("Chemical_Preservative"), EddErrors.ERR05)
+                    RemoveError(e.Row, e.Row.Table.Columns("Thermal_Preservative"), EddErrors.ERR05)
                 End If
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("Chemical_Preservative"), CType(5, EddErrors))
-                RemoveError(e.Row, e.Row.Table.Columns("Thermal_Preservative"), CType(5, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("Chemical_Preservative"), EddErrors.ERR05)
+                RemoveError(e.Row, e.Row.Table.Columns("Thermal_Preservative"), EddErrors.ERR05)
             End If
         End With
     End Sub
@@ -669,9 +669,9 @@ Partial Public Class ALLAFENHandler
         With e.Row
             ' Medium is compared lower-cased, and a null Medium never triggers the error.
             If .IsNull("Assemblage_Sampled_Name") AndAlso .Item("Medium").ToString().ToLower = "biological" Then
-                AddError(e.Row, e.Row.Table.Columns("Assemblage_Sampled_Name"), CType(1, EddErrors))
+                AddError(e.Row, e.Row.Table.Columns("Assemblage_Sampled_Name"), EddErrors.ERR01)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("Assemblage_Sampled_Name"), CType(1, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("Assemblage_Sampled_Name"), EddErrors.ERR01)
             End If
         End With
     End Sub
@@ -684,9 +684,9 @@ Partial Public Class ALLAFENHandler
             ' requires Collection_Method_ID.
             If .IsNull("Collection_Method_ID") AndAlso _
                 .Item("Activity_Type").ToString().ToUpper().Contains("SAMPLE") Then
-                AddError(e.Row, e.Row.Table.Columns("Collection_Method_ID"), CType(22, EddErrors))
+                AddError(e.Row, e.Row.Table.Columns("Collection_Method_ID"), EddErrors.ERR22)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("Collection_Method_ID"), CType(22, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("Collection_Method_ID"), EddErrors.ERR22)
             End If
         End With
     End Sub
@@ -736,14 +736,14 @@ Partial Public Class ALLAFENHandler
                 End Select
 
                 If .IsNull("Result_Text") AndAlso isDandQ Then
-                    AddError(e.Row, e.Row.Table.Columns("Result_Text"), CType(7, EddErrors))
+                    AddError(e.Row, e.Row.Table.Columns("Result_Text"), EddErrors.ERR07)
                 ElseIf Not .IsNull("Result_Text") AndAlso Not isDandQ Then
-                    AddError(e.Row, e.Row.Table.Columns("Result_Text"), CType(7, EddErrors))
+                    AddError(e.Row, e.Row.Table.Columns("Result_Text"), EddErrors.ERR07)
                 Else
-                    RemoveError(e.Row, e.Row.Table.Columns("Result_Text"), CType(7, EddErrors))
+                    RemoveError(e.Row, e.Row.Table.Columns("Result_Text"), EddErrors.ERR07)
                 End If
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("Result_Text"), CType(7, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("Result_Text"), EddErrors.ERR07)
             End If
         End With
     End Sub
@@ -763,9 +763,9 @@ Partial Public Class ALLAFENHandler
                 .IsNull("Net_Mesh_Size")) OrElse Not _
                 .IsNull("Net_Mesh_Size_Unit")) Then
 
-                AddError(e.Row, e.Row.Table.Columns("Net_Type"), CType(2, EddErrors))
+                AddError(e.Row, e.Row.Table.Columns("Net_Type"), EddErrors.ERR02)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("Net_Type"), CType(2, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("Net_Type"), EddErrors.ERR02)
             End If
 
             If .IsNull("Net_Surface_Area") AndAlso (Not _
@@ -774,9 +774,9 @@ Partial Public Class ALLAFENHandler
                 .IsNull("Net_Mesh_Size")) OrElse Not _
                 .IsNull("Net_Mesh_Size_Unit")) Then
 
-                AddError(e.Row, e.Row.Table.Columns("Net_Surface_Area"), CType(2, EddErrors))
+                AddError(e.Row, e.Row.Table.Columns("Net_Surface_Area"), EddErrors.ERR02)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("Net_Surface_Area"), CType(2, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("Net_Surface_Area"), EddErrors.ERR02)
             End If
 
             If .IsNull("Net_Surface_Area_Unit") AndAlso (Not _
@@ -786,9 +786,9 @@ Partial Public Class ALLAFENHandler
                 .IsNull("Net_Mesh_Size_Unit")) Then
 
 
-                AddError(e.Row, e.Row.Table.Columns("Net_Surface_Area_Unit"), CType(2, EddErrors))
+                AddError(e.Row, e.Row.Table.Columns("Net_Surface_Area_Unit"), EddErrors.ERR02)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("Net_Surface_Area_Unit"), CType(2, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("Net_Surface_Area_Unit"), EddErrors.ERR02)
             End If
 
             If .IsNull("Net_Mesh_Size") AndAlso (Not _
@@ -797,9 +797,9 @@ Partial Public Class ALLAFENHandler
                 .IsNull("Net_Type")) OrElse Not _
                 .IsNull("Net_Mesh_Size_Unit")) Then
 
-                AddError(e.Row, e.Row.Table.Columns("Net_Mesh_Size"), CType(2, EddErrors))
+                AddError(e.Row, e.Row.Table.Columns("Net_Mesh_Size"), EddErrors.ERR02)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("Net_Mesh_Size"), CType(2, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("Net_Mesh_Size"), EddErrors.ERR02)
             End If
 
             If .IsNull("Net_Mesh_Size_Unit") AndAlso (Not _
@@ -808,9 +808,9 @@ Partial Public Class ALLAFENHandler
                 .IsNull("Net_Mesh_Size")) OrElse Not _
                 .IsNull("Net_Type")) Then
 
-                AddError(e.Row, e.Row.Table.Columns("Net_Mesh_Size_Unit"), CType(2, EddErrors))
+                AddError(e.Row, e.Row.Table.Columns("Net_Mesh_Size_Unit"), EddErrors.ERR02)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("Net_Mesh_Size_Unit"), CType(2, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("Net_Mesh_Size_Unit"), EddErrors.ERR02)
             End If
         End With
     End Sub
