@@ -474,7 +474,7 @@ Partial Public Class ALLAFENHandler
             ' has an active WQX remap row whose external_field is this column's name and whose
             ' external_value is the cell text; any other value gets it. Quotes are doubled for the
             ' Select filter.
-            If Not .IsNull(e.Column) AndAlso ((FormatDefinition.package).Tables("rt_remap_detail")).Select(String.Format("external_field='{0}' and external_value='{1}' and remap_code='WQX' and status_flag='A'", e.Column.ColumnName, e.Row(e.Column).ToString().Replace("'", "''"))).Length = 0 Then
+            If Not .IsNull(e.Column) AndAlso FormatDefinition.package.Tables("rt_remap_detail").Select(String.Format("external_field='{0}' and external_value='{1}' and remap_code='WQX' and status_flag='A'", e.Column.ColumnName, e.Row(e.Column).ToString().Replace("'", "''"))).Length = 0 Then
                 AddError(e.Row, e.Column, EddErrors.ValueNotAllowed)
             Else
                 RemoveError(e.Row, e.Column, EddErrors.ValueNotAllowed)

@@ -102,7 +102,6 @@ Partial Public Class ALLAFENHandler
                 eRow.Item("Result_File_Content").Value = DBNull.Value
             End If
 		End If
-		eRow = Nothing
 	End Sub
 
     ''' <summary>
@@ -111,8 +110,7 @@ Partial Public Class ALLAFENHandler
     ''' </summary>
     Function NewFacilityID(ByVal eddRow As DataRow) As Integer
         Try
-            Dim fieldname As String = "OrganizationIdentifier"
-            Dim sql As String = String.Format("select facility_id from dt_facility where facility_code='{0}'", eddRow(fieldname).ToString.Replace("'", "''"))
+            Dim sql As String = String.Format("select facility_id from dt_facility where facility_code='{0}'", eddRow("OrganizationIdentifier").ToString.Replace("'", "''"))
             Dim ds As New DataSet
             Me.FormatDefinition.Package.Connection.Fill(ds, "facility", New SafeSqlString(sql))
             If ds.Tables("facility").Rows.Count > 0 Then
@@ -255,10 +253,8 @@ Partial Public Class ALLAFENHandler
 
     Public Function GetTestID(eddRow As DataRow, targetRow As DataRow) As Integer
         Static _cachedIndex As Integer
-        Static _cachedAlternateKey As WqxTestAlternateKey
 
         Dim currentkey As WqxTestAlternateKey = GetCurrentKey(eddRow, targetRow, True)
-        _cachedAlternateKey = currentkey
 
         Dim sSQL As New StringBuilder(255)
 		With currentkey
@@ -380,8 +376,7 @@ Partial Public Class ALLAFENHandler
 
     Public Function GetCountyCode(eddrow As DataRow)
 
-        Dim value As DataRow = eddrow
-        With value
+        With eddrow
             If .IsNull("County_Code") Then
                 Return DBNull.Value
             Else

@@ -379,9 +379,7 @@ Partial Public Class ALLAFENHandler
             newFileRow(fileNameColName) = fn
             Dim fTypeCol As String
             fTypeCol = fileTable.FileTypeColumn
-            If fTypeCol <> String.Empty Then
-                fTypeCol = fileTable.FileTypeColumn
-            Else
+            If fTypeCol = String.Empty Then
                 fTypeCol = FindColumnName(ColumnType.Type, fileTable)
             End If
             If fTypeCol <> String.Empty Then
@@ -396,7 +394,7 @@ Partial Public Class ALLAFENHandler
                     If CType(fileTable.Columns.Item(fileDateColName), EddColumn).DateTimeType = EddColumn.DateTimeTypes.DateOnly Then
                         newFileRow(fileDateColName) = zip.DateTime.Date
 
-                    ElseIf CType(CType(fileTable.DataSet, EddFormatDefinition).package, DataSet).Tables("dt_file").Columns("file_date").ExtendedProperties.Contains("SMALLDATETIME") Then
+                    ElseIf CType(fileTable.DataSet, EddFormatDefinition).package.Tables("dt_file").Columns("file_date").ExtendedProperties.Contains("SMALLDATETIME") Then
                         '-- the data model doesn't store seconds in its date fields, set the seconds to zero
                         newFileRow(fileDateColName) = New Date(zip.DateTime.Year, zip.DateTime.Month, zip.DateTime.Day, zip.DateTime.Hour, zip.DateTime.Minute, 0)
                     Else
@@ -481,11 +479,11 @@ Partial Public Class ALLAFENHandler
                 '-- save as wqxframework attached object
                 Dim parNode As XmlNode = xDoc.SelectSingleNode("//WQX", xNsp)
                 If parNode Is Nothing Then
-                    parNode = Me.CreateNodePath(xDoc, xNsp, "Document/Payload/WQX")
+                    parNode = CreateNodePath(xDoc, xNsp, "Document/Payload/WQX")
                 End If
                 Dim aboNode As XmlNode = xDoc.CreateElement("AttachedBinaryObject")
                 parNode.AppendChild(aboNode)
-                Me.SaveBinaryObjectRow(eddRow, aboNode, xDoc, xNsp)
+                SaveBinaryObjectRow(eddRow, aboNode, xDoc, xNsp)
             Else
                 Dim pCode As String = String.Empty
                 If Not (eddRow.IsNull("Place_Code")) Then
@@ -538,7 +536,7 @@ Partial Public Class ALLAFENHandler
                     pNode = xDoc.SelectSingleNode("//WQX/Organization", xNsp)
                     '-- create if not found on parent
                     If pNode Is Nothing Then
-                        pNode = Me.CreateNodePath(xDoc, xNsp, "Document/Payload/WQX/Organization")
+                        pNode = CreateNodePath(xDoc, xNsp, "Document/Payload/WQX/Organization")
                     End If
                     '-- does xpath have brackets
                     If xPath.IndexOf("[", "Document/Payload/WQX/Organization".Length) >= 0 Then
@@ -554,7 +552,7 @@ Partial Public Class ALLAFENHandler
                 End If
                 Dim aboNode As XmlNode = xDoc.CreateElement("AttachedBinaryObject")
                 pNode.AppendChild(aboNode)
-                Me.SaveBinaryObjectRow(eddRow, aboNode, xDoc, xNsp)
+                SaveBinaryObjectRow(eddRow, aboNode, xDoc, xNsp)
             End If
             Return True
         End If

@@ -293,13 +293,12 @@ Partial Public Class ALLAFENHandler
         ' then a database query. Only when all three miss is a new primary key drawn. Any
         ' exception sets FileID to -1.
         Try
-            Dim dr = eddRow
             ' The dt_file schema is filled only once. Later calls reuse dbFiles and the rows added
             ' to it below.
             If dbFiles.Tables.Count = 0 Then
                 Me.FormatDefinition.package.Connection.Fill(dbFiles, "dt_file", EarthSoft.Common.Data.Connection.FillModes.Schema)
             End If
-            Dim resourceId As String = dr.Item("File_Name_or_Resource_ID").ToString
+            Dim resourceId As String = eddRow.Item("File_Name_or_Resource_ID").ToString
             Dim sql_filter As New StringBuilder
             ' The same filter string is used for DataTable.Select and for the SQL where clause, so
             ' every clause must be valid in both. For example: facility_id=12 and
@@ -310,15 +309,15 @@ Partial Public Class ALLAFENHandler
             End If
             If eddRow.Table.TableName = Me.Files.TableName Then 'From Files Table/ OtherFile
                 ' isnull(...,'') lets a null place value match an empty one on either side.
-                sql_filter.Append(String.Format(" and isnull(place_type, '') = '{0}'", dr.Item("Place_Type").ToString.Replace("'", "''")))
-                sql_filter.Append(String.Format(" and isnull(place_code, '') = '{0}'", dr.Item("Place_Code").ToString.Replace("'", "''")))
-                sql_filter.Append(String.Format(" and isnull(place_subcode, '') = '{0}'", dr.Item("Place_Subcode").ToString.Replace("'", "''")))
+                sql_filter.Append(String.Format(" and isnull(place_type, '') = '{0}'", eddRow.Item("Place_Type").ToString.Replace("'", "''")))
+                sql_filter.Append(String.Format(" and isnull(place_code, '') = '{0}'", eddRow.Item("Place_Code").ToString.Replace("'", "''")))
+                sql_filter.Append(String.Format(" and isnull(place_subcode, '') = '{0}'", eddRow.Item("Place_Subcode").ToString.Replace("'", "''")))
             Else
-                Dim title As String = dr.Item("Resource_Title_Name").ToString
-                Dim creator As String = dr.Item("Resource_Creator_Name").ToString
-                Dim subject As String = dr.Item("Resource_Subject_Text").ToString
-                Dim pub As String = dr.Item("Resource_Publisher_Name").ToString
-                Dim filedate As String = dr.Item("Resource_Date").ToString
+                Dim title As String = eddRow.Item("Resource_Title_Name").ToString
+                Dim creator As String = eddRow.Item("Resource_Creator_Name").ToString
+                Dim subject As String = eddRow.Item("Resource_Subject_Text").ToString
+                Dim pub As String = eddRow.Item("Resource_Publisher_Name").ToString
+                Dim filedate As String = eddRow.Item("Resource_Date").ToString
                 ' Empty resource fields add no clause, so they match any stored value.
                 If Not String.IsNullOrEmpty(title) Then
                     sql_filter.Append(String.Format(" and title='{0}'", title.Replace("'", "''")))

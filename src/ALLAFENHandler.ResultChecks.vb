@@ -358,7 +358,7 @@ Partial Public Class ALLAFENHandler
 
         ' Comment rows are exempt. So is every sample when the Result and Metrics tables are both
         ' empty, because a file with no data rows at all cannot give any sample a child.
-        If Me.IsCommentRow(row) OrElse CType(Result, DataTable).Rows.Count + CType(Metrics, DataTable).Rows.Count = 0 Then
+        If Me.IsCommentRow(row) OrElse Result.Rows.Count + Metrics.Rows.Count = 0 Then
             'Required if the "data" is blank 
             'Metric_Name The issue goes away in rows with comments, and even if there are no metrics
             Me.RemoveError(row, EddErrors.Custom16)
@@ -508,7 +508,7 @@ Partial Public Class ALLAFENHandler
         If Me.IsCommentRow(e.Row) Then Return
 
         'dont validate this if the lookup table isnt there
-        If Not CType(FormatDefinition.Package, DataSet).Tables.Contains("rt_timezone") Then Return
+        If Not FormatDefinition.Package.Tables.Contains("rt_timezone") Then Return
 
         With e.Row
             If Not .IsNull("Activity_Start_Time_Zone") AndAlso Not .IsNull("Activity_End_Time_Zone") Then

@@ -157,8 +157,6 @@ Partial Public Class ALLAFENHandler
         Else
             RemoveError(e.Row, e.Row.Table.Columns("Place_Code"), EddErrors.ERR65)
         End If
-
-        r = Nothing
     End Sub
 
     ''' <summary>
@@ -170,7 +168,7 @@ Partial Public Class ALLAFENHandler
         Dim r As DataRow = e.Row
 
         If r.IsNull(e.Column) Then
-            Dim remapResultRows() As DataRow = CType(FormatDefinition.package, DataSet).Tables("rt_remap_detail").Select(String.Format("external_field='{0}' and external_value='null' and remap_code='WQX' and status_flag='A'", e.Column.ColumnName))
+            Dim remapResultRows() As DataRow = FormatDefinition.package.Tables("rt_remap_detail").Select(String.Format("external_field='{0}' and external_value='null' and remap_code='WQX' and status_flag='A'", e.Column.ColumnName))
             If remapResultRows.Length > 0 Then
                 Me.RemoveError(e.Row, e.Column, EddErrors.ERR25)
             Else
@@ -180,8 +178,6 @@ Partial Public Class ALLAFENHandler
         Else
             RemoveError(e.Row, e.Column, EddErrors.ERR25)
         End If
-
-        r = Nothing
     End Sub
 
     ''' <summary>
@@ -208,7 +204,6 @@ Partial Public Class ALLAFENHandler
         Else
             Me.RemoveError(e.Row, e.Row.Table.Columns("Data_Logger_Line_Name"), EddErrors.ERR26)
         End If
-        r = Nothing
     End Sub
 
     ''' <summary>
@@ -222,7 +217,6 @@ Partial Public Class ALLAFENHandler
         Else
             RemoveError(e.Row, e.Row.Table.Columns("Limit_Comment"), EddErrors.ERR28)
         End If
-        r = Nothing
     End Sub
 
     Private Sub ERR69(ByVal e As DataColumnChangeEventArgs)
@@ -264,8 +258,6 @@ Partial Public Class ALLAFENHandler
             RemoveError(e.Row, e.Row.Table.Columns("Result_Detection_Condition"), EddErrors.ERR29)
             RemoveError(e.Row, e.Row.Table.Columns("Method_Detection_Limit"), EddErrors.ERR30)
         End If
-
-        r = Nothing
     End Sub
 
     Private Sub ERR70(ByVal e As DataColumnChangeEventArgs)
@@ -300,8 +292,6 @@ Partial Public Class ALLAFENHandler
             RemoveError(e.Row, e.Row.Table.Columns("Result_Detection_Condition"), EddErrors.ERR31)
             RemoveError(e.Row, e.Row.Table.Columns("Upper_Quantification_Limit"), EddErrors.ERR32)
         End If
-
-        r = Nothing
     End Sub
 
     Private Sub ERR71(ByVal e As DataColumnChangeEventArgs)
@@ -336,8 +326,6 @@ Partial Public Class ALLAFENHandler
             RemoveError(e.Row, e.Row.Table.Columns("Result_Detection_Condition"), EddErrors.ERR33)
             RemoveError(e.Row, e.Row.Table.Columns("Lower_Quantification_Limit"), EddErrors.ERR34)
         End If
-
-        r = Nothing
     End Sub
 
     Private Sub ERR72(ByVal e As DataColumnChangeEventArgs)
@@ -355,8 +343,6 @@ Partial Public Class ALLAFENHandler
         Else
             RemoveError(e.Row, e.Row.Table.Columns("Location_ID"), EddErrors.ERR35)
         End If
-
-        r = Nothing
     End Sub
 
     Private Sub ERR73(ByVal e As DataColumnChangeEventArgs)
@@ -369,8 +355,6 @@ Partial Public Class ALLAFENHandler
         Else
             RemoveError(e.Row, e.Row.Table.Columns("Method_Detection_Limit"), EddErrors.ERR36)
         End If
-
-        r = Nothing
     End Sub
 
     Private Sub ERR74(ByVal e As DataColumnChangeEventArgs)
@@ -383,8 +367,6 @@ Partial Public Class ALLAFENHandler
         Else
             RemoveError(e.Row, e.Row.Table.Columns("Upper_Quantification_Limit"), EddErrors.ERR37)
         End If
-
-        r = Nothing
     End Sub
 
     Private Sub ERR75(ByVal e As DataColumnChangeEventArgs)
@@ -396,8 +378,6 @@ Partial Public Class ALLAFENHandler
         Else
             RemoveError(e.Row, e.Row.Table.Columns("Lower_Quantification_Limit"), EddErrors.ERR111)
         End If
-
-        r = Nothing
     End Sub
 
     Private Sub ERR86(ByVal e As DataColumnChangeEventArgs)
@@ -438,8 +418,6 @@ Partial Public Class ALLAFENHandler
             RemoveError(e.Row, e.Row.Table.Columns("Elevation_Accuracy"), EddErrors.ERR122)
             RemoveError(e.Row, e.Row.Table.Columns("Elevation_Accuracy_Unit"), EddErrors.ERR122)
         End If
-
-        r = Nothing
     End Sub
 
     Private Sub ERR87(ByVal e As DataColumnChangeEventArgs)
@@ -463,8 +441,6 @@ Partial Public Class ALLAFENHandler
             RemoveError(e.Row, e.Row.Table.Columns("Lat_Lon_Accuracy"), EddErrors.ERR123)
             RemoveError(e.Row, e.Row.Table.Columns("Lat_Lon_Accuracy_Unit"), EddErrors.ERR123)
         End If
-
-        r = Nothing
     End Sub
 
     Private Sub ERR88(ByVal e As DataColumnChangeEventArgs)
@@ -500,8 +476,6 @@ Partial Public Class ALLAFENHandler
             RemoveError(e.Row, e.Row.Table.Columns("Lat_Lon_Accuracy"), EddErrors.ERR124)
             RemoveError(e.Row, e.Row.Table.Columns("Lat_Lon_Accuracy_Unit"), EddErrors.ERR124)
         End If
-
-        r = Nothing
     End Sub
 
     Private Sub ERR89(ByVal e As DataColumnChangeEventArgs)
@@ -519,8 +493,6 @@ Partial Public Class ALLAFENHandler
             RemoveError(e.Row, e.Row.Table.Columns("Result_Unit"), EddErrors.ERR125)
         End If
 
-        r = Nothing
-
 
     End Sub
 
@@ -536,7 +508,7 @@ Partial Public Class ALLAFENHandler
         If skipAnalytePopulate = True Then Exit Sub
         Dim r As DataRow = e.Row
         If Not r.IsNull("CAS_rn") Then
-            Dim rt_analyte = CType(FormatDefinition.package, DataSet).Tables("rt_analyte")
+            Dim rt_analyte = FormatDefinition.package.Tables("rt_analyte")
 
             Dim cas As String = r.Item("CAS_rn").ToString.Replace("'", "''")
             Dim analytes() As DataRow = rt_analyte.Select(String.Format("cas_rn='{0}'", cas))
@@ -546,7 +518,6 @@ Partial Public Class ALLAFENHandler
                 skipAnalytePopulate = False
             End If
         End If
-        r = Nothing
     End Sub
 
     ''' <summary>
@@ -560,7 +531,7 @@ Partial Public Class ALLAFENHandler
         If Not r.IsNull("Characteristic_Name") Then
 
             ' This local hides the rt_analyte field and reads the table straight from the package.
-            Dim rt_analyte = CType(FormatDefinition.package, DataSet).Tables("rt_analyte")
+            Dim rt_analyte = FormatDefinition.package.Tables("rt_analyte")
 
             Dim cn As String = r.Item("Characteristic_Name").ToString.Replace("'", "''")
             Dim analytes() As DataRow = rt_analyte.Select(String.Format("chemical_name='{0}'", cn))
@@ -570,7 +541,6 @@ Partial Public Class ALLAFENHandler
                 skipAnalytePopulate = False
             End If
         End If
-        r = Nothing
     End Sub
 #End Region
 
@@ -581,7 +551,7 @@ Partial Public Class ALLAFENHandler
     ''' empty string.
     ''' </summary>
     Public Function GetCasRn(ByVal eddRow As DataRow) As String
-        Dim tmpAnalytes() As DataRow = CType(FormatDefinition.package, DataSet).Tables("rt_analyte").Select(String.Format("chemical_name='{0}'", eddRow.Item("Characteristic_Name").ToString.Replace("'", "''")))
+        Dim tmpAnalytes() As DataRow = FormatDefinition.package.Tables("rt_analyte").Select(String.Format("chemical_name='{0}'", eddRow.Item("Characteristic_Name").ToString.Replace("'", "''")))
         If tmpAnalytes.Length > 0 Then
             Return tmpAnalytes(0).Item("cas_rn").ToString
         End If
