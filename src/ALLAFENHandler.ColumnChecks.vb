@@ -89,13 +89,13 @@ Partial Public Class ALLAFENHandler
                 ERR65(e)
                 ERR92(e)
                 ' A change to Activity_ID rechecks both date and time pairs.
-                ERR79(e, "Analysis_Start_Date", "Analysis_Start_Time", SampleTransectRelation)
-                ERR79(e, "Lab_Sample_Preparation_Start_Date", "Lab_Sample_Preparation_Start_Time", SampleTransectRelation)
+                ERR79(e, "Analysis_Start_Date", "Analysis_Start_Time", SampleResultRelation)
+                ERR79(e, "Lab_Sample_Preparation_Start_Date", "Lab_Sample_Preparation_Start_Time", SampleResultRelation)
             Case Results_.Analysis_Start_Date
-                ERR79(e, e.Column.ColumnName, "Analysis_Start_Time", SampleTransectRelation) 'To bind time values from all fields
+                ERR79(e, e.Column.ColumnName, "Analysis_Start_Time", SampleResultRelation) 'To bind time values from all fields
             Case Results_.Analysis_Start_Time
                 ERR77(e)
-                ERR79(e, "Analysis_Start_Date", e.Column.ColumnName, SampleTransectRelation) 'To bind date values from all fields
+                ERR79(e, "Analysis_Start_Date", e.Column.ColumnName, SampleResultRelation) 'To bind date values from all fields
             Case Results_.Analysis_Start_Time_Zone
                 ERR77(e)
             Case Results_.Biological_Intent
@@ -129,10 +129,10 @@ Partial Public Class ALLAFENHandler
                 ERR05(e, "Group_Summary_Count_or_Weight", "Group_Summary_Count_or_Weight_Unit")
                 ERR29(e)
             Case Results_.Lab_Sample_Preparation_Start_Date
-                ERR79(e, e.Column.ColumnName, "Lab_Sample_Preparation_Start_Time", SampleTransectRelation) 'To bind time values from all fields
+                ERR79(e, e.Column.ColumnName, "Lab_Sample_Preparation_Start_Time", SampleResultRelation) 'To bind time values from all fields
             Case Results_.Lab_Sample_Preparation_Start_Time
                 ERR41(e)
-                ERR79(e, "Lab_Sample_Preparation_Start_Date", e.Column.ColumnName, SampleTransectRelation) 'To bind date values from all fields
+                ERR79(e, "Lab_Sample_Preparation_Start_Date", e.Column.ColumnName, SampleResultRelation) 'To bind date values from all fields
             Case Results_.Lab_Sample_Preparation_Start_Time_Zone
                 ERR41(e)
         End Select

@@ -37,8 +37,8 @@ Partial Public Class ALLAFENHandler
             Case "results"
                 If Not eddRow.IsNull("Activity_ID") AndAlso eddRow("Activity_ID").ToString.Length > 0 Then
                     If eddRow.IsNull("Biological_Intent") OrElse eddRow("Biological_Intent").ToString.ToUpper <> "TISSUE" Then
-                        Dim ResultRows() As DataRow = Activities.Select(String.Format("Activity_ID='{0}' and Medium='Tissue'", eddRow("Activity_ID").ToString.Replace("'", "''")))
-                        If ResultRows.Length > 0 Then
+                        Dim activityRows() As DataRow = Activities.Select(String.Format("Activity_ID='{0}' and Medium='Tissue'", eddRow("Activity_ID").ToString.Replace("'", "''")))
+                        If activityRows.Length > 0 Then
                             ' Both fields carry the error, so fixing either one clears both on the
                             ' next change.
                             AddError(e.Row, e.Row.Table.Columns("Tissue_Anatomy"), EddErrors.ActivityMedium)
@@ -130,14 +130,14 @@ Partial Public Class ALLAFENHandler
         ' case-insensitively, and comment rows never count as a match.
         If Not eddRow.IsNull("Index_ID") AndAlso Indices.Rows.Count > 0 Then
 
-            Dim m As Boolean = True
+            Dim notFound As Boolean = True
             For Each indexRow As DataRow In Indices.Rows
                 If indexRow("Bio_Habitat_Index_ID").ToString.ToUpper = eddRow("Index_ID").ToString.ToUpper AndAlso Not IsCommentRow(indexRow) Then
-                    m = False
+                    notFound = False
                     Exit For
                 End If
             Next
-            If m Then
+            If notFound Then
                 AddError(e.Row, e.Row.Table.Columns("Index_ID"), EddErrors.TableReact2)
 
             Else
@@ -419,13 +419,13 @@ Partial Public Class ALLAFENHandler
         ' Taxon is required when the activity's Medium is Biological or Tissue. A blank
         ' Activity_ID or a filled Subject_Taxon clears the error.
         If Not eddRow.IsNull("Activity_ID") AndAlso eddRow("Activity_ID").ToString.Length > 0 AndAlso String.IsNullOrEmpty(eddRow("Subject_Taxon").ToString) Then
-            Dim rowSelected = eddRow("Activity_ID").ToString.Replace("'", "''")
-            Dim ar() As DataRow = Activities.Select(String.Format("Activity_ID='{0}' and Medium='Biological'", rowSelected))
-            If ar.Length > 0 Then
+            Dim activityId = eddRow("Activity_ID").ToString.Replace("'", "''")
+            Dim activityRows() As DataRow = Activities.Select(String.Format("Activity_ID='{0}' and Medium='Biological'", activityId))
+            If activityRows.Length > 0 Then
                 AddError(e.Row, e.Row.Table.Columns("Subject_Taxon"), EddErrors.SubjectTaxonMedium)
             Else
-                ar = Activities.Select(String.Format("Activity_ID='{0}' and Medium='Tissue'", rowSelected))
-                If ar.Length > 0 Then
+                activityRows = Activities.Select(String.Format("Activity_ID='{0}' and Medium='Tissue'", activityId))
+                If activityRows.Length > 0 Then
                     AddError(e.Row, e.Row.Table.Columns("Subject_Taxon"), EddErrors.SubjectTaxonMedium)
                 Else
                     RemoveError(e.Row, e.Row.Table.Columns("Subject_Taxon"), EddErrors.SubjectTaxonMedium)

@@ -30,10 +30,10 @@ Partial Public Class ALLAFENHandler
         ' The cell keeps only the file name; the full path is used just to read the file's type,
         ' date and content.
         e.Cell.Value = Path.GetFileName(fileDialog.FileName)
-        PopulatedFileFields(e, fileDialog.FileName)
+        PopulateFileFields(e, fileDialog.FileName)
     End Sub
 
-    Private Sub PopulatedFileFields(ByVal e As Object, ByVal filename As String)
+    Private Sub PopulateFileFields(ByVal e As Object, ByVal filename As String)
         Dim eRow As Object = e.cell.row.cells
         If (e.cell.Band.Key = "Files") Then
             If (File.Exists(filename)) Then
@@ -129,25 +129,25 @@ Partial Public Class ALLAFENHandler
         ' when Org_Code differs from the previous row, so runs of rows with the same code reuse
         ' the result.
         Static _cachedFacilityCode As String
-        Static _cachedCount As Integer
+        Static _cachedFacilityId As Integer
         ' A row without Org_Code falls back to the facility currently selected in the connection.
         If eddrow.IsNull("Org_Code") Then Return Me.FormatDefinition.Package.Connection.SelectedFacility.Id
         Try
-            Dim orgc As String = eddrow.Item("Org_Code").ToString
-            If _cachedFacilityCode Is Nothing OrElse Not _cachedFacilityCode.Equals(orgc) Then
-                _cachedFacilityCode = orgc
-                Dim rows() As DataRow = Me.dtFacilities.Select(String.Format("facility_code='{0}'", orgc.Replace("'", "''")))
+            Dim orgCode As String = eddrow.Item("Org_Code").ToString
+            If _cachedFacilityCode Is Nothing OrElse Not _cachedFacilityCode.Equals(orgCode) Then
+                _cachedFacilityCode = orgCode
+                Dim rows() As DataRow = Me.dtFacilities.Select(String.Format("facility_code='{0}'", orgCode.Replace("'", "''")))
                 If rows.Count > 0 Then
-                    _cachedCount = rows(0).Item("facility_id")
+                    _cachedFacilityId = rows(0).Item("facility_id")
                 Else
                     ' Int32.MinValue stands for a facility code not found in dtFacilities.
-                    _cachedCount = Int32.MinValue
+                    _cachedFacilityId = Int32.MinValue
                 End If
             End If
         Catch ex As Exception
-            _cachedCount = Int32.MinValue
+            _cachedFacilityId = Int32.MinValue
         End Try
-        Return _cachedCount
+        Return _cachedFacilityId
     End Function
 
     Public Function AddReference(eddRow As DataRow, targetRow As DataRow)
@@ -237,22 +237,20 @@ Partial Public Class ALLAFENHandler
     End Function
 
     Public Function GetSampleID(eddRow As DataRow, targetRow As DataRow) As Integer
-        Static _cachedActivityId As String = String.Empty
-        Static _cachedLimit As Integer
-        Dim CurrentsampleID As String = eddRow.Item("Activity_ID").ToString
-        _cachedActivityId = CurrentsampleID
-        Dim rows() As DataRow = dt_sample.Select("sys_sample_code = '" + _cachedActivityId.Replace("'", "''") + "'")
+        Dim sampleId As Integer
+        Dim activityId As String = eddRow.Item("Activity_ID").ToString
+        Dim rows() As DataRow = dt_sample.Select("sys_sample_code = '" + activityId.Replace("'", "''") + "'")
         If rows.Count > 0 Then
-            _cachedLimit = CInt(rows(0).Item("sample_id"))
+            sampleId = CInt(rows(0).Item("sample_id"))
         Else
             ' -1 means the Activity_ID has no sample in dt_sample.
-            _cachedLimit = -1
+            sampleId = -1
         End If
-        Return _cachedLimit
+        Return sampleId
     End Function
 
     Public Function GetTestID(eddRow As DataRow, targetRow As DataRow) As Integer
-        Static _cachedIndex As Integer
+        Dim testId As Integer
 
         Dim currentkey As WqxTestAlternateKey = GetCurrentKey(eddRow, targetRow, True)
 
@@ -273,12 +271,12 @@ Partial Public Class ALLAFENHandler
         End With
         Dim rows() As DataRow = dt_test.Select(sSQL.ToString)
         If rows.Count > 0 Then
-            _cachedIndex = CInt(rows(0).Item("test_id"))
+            testId = CInt(rows(0).Item("test_id"))
         Else
             ' -1 marks a test not yet in dt_test; the first match wins when several rows qualify.
-            _cachedIndex = -1
+            testId = -1
         End If
-        Return _cachedIndex
+        Return testId
     End Function
 
     Private Function GetCurrentKey(eddRow As DataRow, targetRow As DataRow, FindColumnNumber As Boolean) As WqxTestAlternateKey

@@ -31,7 +31,7 @@ Partial Public Class ALLAFENHandler
         ElseIf column.ColumnName = "Functional_Feeding_Group_1" AndAlso column.Table.TableName = "Results" Then
             LoadFunctionalFeedingGroup(parentNode, eddRow, xNsp)
         ElseIf column.ColumnName = "Habit_Name_1" AndAlso column.Table.TableName = "Results" Then
-            LoadHabitatName(parentNode, eddRow, xNsp)
+            LoadHabitName(parentNode, eddRow, xNsp)
         End If
     End Sub
 
@@ -65,7 +65,7 @@ Partial Public Class ALLAFENHandler
         Next
     End Sub
 
-    Private Sub LoadHabitatName(ByRef parentNode As XmlNode, _
+    Private Sub LoadHabitName(ByRef parentNode As XmlNode, _
                                 ByVal eddRow As DataRow, ByVal xNsp As XmlNamespaceManager)
         Dim habts As XmlNodeList = parentNode.SelectNodes("./BiologicalResultDescription/TaxonomicDetails/HabitName/text()", xNsp)
         For indx As Integer = 0 To habts.Count - 1
@@ -580,7 +580,7 @@ Partial Public Class ALLAFENHandler
             SaveFunctionalFeedingGroup(sectionNode, eddRow, xDoc, xNsp)
 
         ElseIf column.ColumnName = "Habit_Name_1" AndAlso column.Table.TableName = "Results" Then
-            SaveHabitatName(sectionNode, eddRow, xDoc, xNsp)
+            SaveHabitName(sectionNode, eddRow, xDoc, xNsp)
         End If
     End Sub
 

@@ -350,7 +350,7 @@ Partial Public Class ALLAFENHandler
 
     ''' <summary>
     ''' Row-level Custom16: a non-comment sample must have at least one child through either the
-    ''' transect or the metric relation. The check is skipped while loading and for detached rows.
+    ''' result or the metric relation. The check is skipped while loading and for detached rows.
     ''' </summary>
     Private Sub ERR80(ByVal row As DataRow)
 
@@ -366,7 +366,7 @@ Partial Public Class ALLAFENHandler
         End If
 
         'check if a child row exists for this sample result or sample result metric
-        If SampleTransectRelation.GetChildRows(row).Length > 0 OrElse SampleMetricRelation.GetChildRows(row).Length > 0 Then
+        If SampleResultRelation.GetChildRows(row).Length > 0 OrElse SampleMetricRelation.GetChildRows(row).Length > 0 Then
             Me.RemoveError(row, EddErrors.Custom16)
             Return
         End If

@@ -37,14 +37,14 @@ Partial Public Class ALLAFENHandler
             ' When rows in the file match, ERR65 depends only on those rows and the database is
             ' not queried. The flag is set as soon as one matching row is not a comment row.
             If resultRows IsNot Nothing AndAlso resultRows.Length > 0 Then
-                Dim hasCommentLine As Boolean = False
+                Dim hasDataRow As Boolean = False
                 For Each tmpRow As DataRow In resultRows
                     If Not Me.IsCommentRow(tmpRow) Then
-                        hasCommentLine = True
+                        hasDataRow = True
                         Exit For
                     End If
                 Next
-                If hasCommentLine Then
+                If hasDataRow Then
                     RemoveError(e.Row, e.Row.Table.Columns("Place_Code"), EddErrors.ERR65)
                 Else
                     AddError(e.Row, e.Row.Table.Columns("Place_Code"), EddErrors.ERR65)

@@ -124,7 +124,7 @@ Partial Public Class ALLAFENHandler
         End If
 
         ' Names are appended after anything already in TaxonomicDetails, so the order of the Save
-        ' calls decides element order. If this runs before SaveHabitatName, feeding groups precede
+        ' calls decides element order. If this runs before SaveHabitName, feeding groups precede
         ' habits.
         For i = 1 To 3
             If Not eddRow.IsNull("Functional_Feeding_Group_" & i) Then
@@ -139,7 +139,7 @@ Partial Public Class ALLAFENHandler
 
     End Sub
 
-    Private Sub SaveHabitatName(ByRef sectionNode As XmlNode, eddRow As DataRow, ByRef xDoc As XmlDocument, xNsp As XmlNamespaceManager)
+    Private Sub SaveHabitName(ByRef sectionNode As XmlNode, eddRow As DataRow, ByRef xDoc As XmlDocument, xNsp As XmlNamespaceManager)
 
         ' Same guard as for feeding groups: an all-null row creates no containers.
         If eddRow.IsNull("Habit_Name_1") AndAlso eddRow.IsNull("Habit_Name_2") AndAlso eddRow.IsNull("Habit_Name_3") Then
@@ -206,9 +206,9 @@ Partial Public Class ALLAFENHandler
         Dim tokens As String() = path.Split("/"c)
         For Each token As String In tokens
             Dim tag As String = token.Trim
-            Dim indexAfterColon As String() = tag.Split(":"c)
+            Dim parts As String() = tag.Split(":"c)
             ' Only the piece after the first colon is kept, so "a:b:c" becomes "b".
-            If indexAfterColon.Length > 1 Then tag = indexAfterColon(1)
+            If parts.Length > 1 Then tag = parts(1)
 
             If tag.Length > 0 Then
                 If lastNode Is Nothing Then
@@ -310,19 +310,19 @@ Partial Public Class ALLAFENHandler
                             ' A Location_ID with the same text stops the insert. Otherwise the ID
                             ' goes into the first MonitoringLocationIdentity, which is created
                             ' when absent.
-                            Dim locationIdNode As XmlNode = locationNode.SelectSingleNode(String.Format("./MonitoringLocationIdentity/Location_ID[text()={0}]", XPathLiteral(placeCode)), xNsp)
-                            If locationIdNode Is Nothing Then
-                                locationIdNode = locationNode.SelectSingleNode(String.Format("./MonitoringLocationIdentity"), xNsp)
-                                If locationIdNode Is Nothing Then
-                                    Dim newLocationIdNode As XmlNode = xDoc.CreateElement("MonitoringLocationIdentity", Nothing)
-                                    locationNode.AppendChild(newLocationIdNode)
-                                    locationIdNode = newLocationIdNode
+                            Dim locationIdentityNode As XmlNode = locationNode.SelectSingleNode(String.Format("./MonitoringLocationIdentity/Location_ID[text()={0}]", XPathLiteral(placeCode)), xNsp)
+                            If locationIdentityNode Is Nothing Then
+                                locationIdentityNode = locationNode.SelectSingleNode(String.Format("./MonitoringLocationIdentity"), xNsp)
+                                If locationIdentityNode Is Nothing Then
+                                    Dim newLocationIdentity As XmlNode = xDoc.CreateElement("MonitoringLocationIdentity", Nothing)
+                                    locationNode.AppendChild(newLocationIdentity)
+                                    locationIdentityNode = newLocationIdentity
                                 End If
                                 childNode = xDoc.CreateElement("Location_ID", Nothing)
                                 textNode = xDoc.CreateNode(XmlNodeType.Text, Nothing, Nothing)
                                 textNode.Value = placeCode
                                 childNode.AppendChild(textNode)
-                                locationIdNode.AppendChild(childNode)
+                                locationIdentityNode.AppendChild(childNode)
                             End If
 
                         Case "activities"
@@ -330,19 +330,19 @@ Partial Public Class ALLAFENHandler
 
                             ' Same pattern as locations: a matching Activity_ID stops the insert,
                             ' otherwise the ID goes into the first ActivityDescription.
-                            Dim activityId As XmlNode = activityNode.SelectSingleNode(String.Format("./ActivityDescription/Activity_ID[text()={0}]", XPathLiteral(placeCode)), xNsp)
-                            If activityId Is Nothing Then
-                                activityId = activityNode.SelectSingleNode(String.Format("./ActivityDescription"), xNsp)
-                                If activityId Is Nothing Then
-                                    Dim newActivityId As XmlNode = xDoc.CreateElement("ActivityDescription", Nothing)
-                                    activityNode.AppendChild(newActivityId)
-                                    activityId = newActivityId
+                            Dim activityDescriptionNode As XmlNode = activityNode.SelectSingleNode(String.Format("./ActivityDescription/Activity_ID[text()={0}]", XPathLiteral(placeCode)), xNsp)
+                            If activityDescriptionNode Is Nothing Then
+                                activityDescriptionNode = activityNode.SelectSingleNode(String.Format("./ActivityDescription"), xNsp)
+                                If activityDescriptionNode Is Nothing Then
+                                    Dim newActivityDescription As XmlNode = xDoc.CreateElement("ActivityDescription", Nothing)
+                                    activityNode.AppendChild(newActivityDescription)
+                                    activityDescriptionNode = newActivityDescription
                                 End If
                                 childNode = xDoc.CreateElement("Activity_ID", Nothing)
                                 textNode = xDoc.CreateNode(XmlNodeType.Text, Nothing, Nothing)
                                 textNode.Value = placeCode
                                 childNode.AppendChild(textNode)
-                                activityId.AppendChild(childNode)
+                                activityDescriptionNode.AppendChild(childNode)
                             End If
 
                         ' Unlike the other cases, the Identifier goes under sectionNode itself.
@@ -372,7 +372,7 @@ Partial Public Class ALLAFENHandler
 
                         If pathIndex = xpaths.Length - 1 Then
                             'last one. lop off to create here
-                            Dim textnode As XmlNode = xDoc.CreateNode(XmlNodeType.Element, xpath, Nothing)
+                            Dim elementNode As XmlNode = xDoc.CreateNode(XmlNodeType.Element, xpath, Nothing)
 
                             ' The trimmed value is used both for the duplicate check and as the
                             ' stored text.
@@ -385,8 +385,8 @@ Partial Public Class ALLAFENHandler
 
                             Dim valuenode As XmlNode = xDoc.CreateNode(XmlNodeType.Text, Nothing, Nothing)
                             valuenode.Value = value
-                            textnode.AppendChild(valuenode)
-                            currentNode.AppendChild(textnode)
+                            elementNode.AppendChild(valuenode)
+                            currentNode.AppendChild(elementNode)
                         Else
                             ' A segment that throws, such as a name that is not a valid XML
                             ' element name, is skipped. Later segments then attach to the last

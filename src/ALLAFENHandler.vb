@@ -28,7 +28,7 @@ Partial Public Class ALLAFENHandler
     Dim rt_analyte_detail As DataTable = Nothing
     Dim dtFacilities As DataTable
 
-    Dim SampleTransectRelation As EddRelation
+    Dim SampleResultRelation As EddRelation
     Dim SampleMetricRelation As EddRelation
     Dim SampleActivityRow As DataRow
     Dim IsLoading As Boolean = False
@@ -229,7 +229,7 @@ Partial Public Class ALLAFENHandler
 
         ' These relations tie Results and Metrics rows to their parent activity. They are looked
         ' up by the relation names given in the format definition.
-        SampleTransectRelation = Result.ParentRelations("FK_Result_Activity")
+        SampleResultRelation = Result.ParentRelations("FK_Result_Activity")
 
         SampleMetricRelation = Metrics.ParentRelations("FK_Metrics_Activity")
 
@@ -559,11 +559,11 @@ Partial Public Class ALLAFENHandler
             Case Activities_.Activity_Start_Date
                 ERR83(e)
                 ' This pairs the changed column with Activity_Start_Time and checks it against the
-                ' results related through SampleTransectRelation.
-                ERR79(e, e.Column.ColumnName, "Activity_Start_Time", SampleTransectRelation)
+                ' results related through SampleResultRelation.
+                ERR79(e, e.Column.ColumnName, "Activity_Start_Time", SampleResultRelation)
             Case Activities_.Activity_End_Date
                 ERR83(e)
-                ERR79(e, e.Column.ColumnName, "Activity_End_Time", SampleTransectRelation)
+                ERR79(e, e.Column.ColumnName, "Activity_End_Time", SampleResultRelation)
             Case Activities_.Activity_Start_Time
                 ERR83(e)
                 ERR76(e)
