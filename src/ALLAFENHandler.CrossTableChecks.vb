@@ -6,10 +6,6 @@ Imports System.Text.RegularExpressions
 Partial Public Class ALLAFENHandler
     Inherits EddCustomHandler
 
-#Region "Member Varibles declairations"
-
-#End Region
-
 
 #Region "ERR-48 Tissue Sample contents do not match activity medium"
     ''' <summary>

@@ -7,12 +7,6 @@ Imports EarthSoft.Common.ZipFile
 Partial Public Class ALLAFENHandler
     Inherits EarthSoft.EDP.EddCustomHandler
 
-#Region "Form-level objects"
-
-    ' LOOKUP TABLES
-
-#End Region
-
 #Region "Suppressed EDD Events"
 
     Public Overrides Sub Grid_BeforeCellListDropDown(ByVal sender As Object, ByVal e As Object, ByVal edp As Object)

@@ -1,22 +1,10 @@
-#Region " Imports "
-
 Imports EarthSoft.Common.NET
 Imports EarthSoft.EDP
 Imports ICSharpCode.SharpZipLib.Zip
 Imports EarthSoft.Common.NET.EarthSoftException
 
-#Region " XML Schema "
-
-#End Region
-
-#End Region
-
 Partial Public Class ALLAFENHandler
     Inherits EddCustomHandler
-
-#Region " Class Level Variables "
-
-#End Region
 
 #Region " ERR Functions "
 

@@ -54,7 +54,7 @@ Partial Public Class ALLAFENHandler
                 ' foundInDatabase stays False, so ERR65 is raised.
                 Dim foundInDatabase As Boolean = False
                 If FormatDefinition.package.Connection IsNot Nothing Then
-                    Dim cmd As IDbCommand
+                    Dim cmd As IDbCommand = Nothing
                     Dim dr As DataRow
                     Dim facilityId As Integer = GetFacilityID(e.Row)
                     Select Case r.Item("Place_Type").ToString
